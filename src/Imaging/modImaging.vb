@@ -150,7 +150,7 @@ Public Module modImaging
                                     Dim SpacePos As Integer = RtbDummy.Text.LastIndexOf(" "c, RtbDummy.SelectionStart - 1)
                                     Dim SpacerLBPos As Integer = RtbDummy.Text.LastIndexOf(Chr(8), RtbDummy.SelectionStart - 1)
                                     Dim ReturnPos As Integer = RtbDummy.Text.LastIndexOf(Chr(13), RtbDummy.SelectionStart - 1)
-                                    MaxLineBreakPosition = Math.Max(SpacePos, Math.Max(SpacerLBPos, ReturnPos))
+                                    MaxLineBreakPosition = System.Math.Max(SpacePos, System.Math.Max(SpacerLBPos, ReturnPos))
                                     If MaxLineBreakPosition > -1 Then
                                         RtbDummy.SelectionStart = MaxLineBreakPosition + 1
                                     Else
@@ -166,7 +166,7 @@ Public Module modImaging
                                 End If
                             End If
 
-                            MaxPos_I_Y = Math.Max(MaxPos_I_Y, CharBitmapSize.Height)
+                            MaxPos_I_Y = System.Math.Max(MaxPos_I_Y, CharBitmapSize.Height)
 
                             CharCounter += 1
                         Next
@@ -715,9 +715,9 @@ Public Module modImaging
                             ' contrast around 127. Example: factor 1.5 and mixed value 200 give
                             ' (200 − 127) × 1.5 + 127 ≈ 236.
                             If Value(1) = 0 Then
-                                OpacityR = Math.Abs(R - ShadowR)
-                                OpacityG = Math.Abs(G - ShadowG)
-                                OpacityB = Math.Abs(B - ShadowB)
+                                OpacityR = System.Math.Abs(R - ShadowR)
+                                OpacityG = System.Math.Abs(G - ShadowG)
+                                OpacityB = System.Math.Abs(B - ShadowB)
                                 OpacityR = OpacityR * CalcFactor
                                 OpacityG = OpacityG * CalcFactor
                                 OpacityB = OpacityB * CalcFactor
@@ -735,22 +735,22 @@ Public Module modImaging
                             ' Value(1) to Value(4) select which of alpha and bytes 0, 1, 2 get
                             ' ImgArray2 added, saturating at 255.
                             If Value(1) = 1 Then
-                                OpacityAlpha = Math.Min(255, Alpha + ShadowAlpha) 'A
+                                OpacityAlpha = System.Math.Min(255, Alpha + ShadowAlpha) 'A
                             Else
                                 OpacityAlpha = Alpha
                             End If
                             If Value(2) = 1 Then
-                                OpacityR = Math.Min(255, R + ShadowR)      'R
+                                OpacityR = System.Math.Min(255, R + ShadowR)      'R
                             Else
                                 OpacityR = R
                             End If
                             If Value(3) = 1 Then
-                                OpacityG = Math.Min(255, G + ShadowG)      'G
+                                OpacityG = System.Math.Min(255, G + ShadowG)      'G
                             Else
                                 OpacityG = G
                             End If
                             If Value(4) = 1 Then
-                                OpacityB = Math.Min(255, B + ShadowB)      'B
+                                OpacityB = System.Math.Min(255, B + ShadowB)      'B
                             Else
                                 OpacityB = B
                             End If
@@ -759,9 +759,9 @@ Public Module modImaging
 
                     ' Intermediate results can leave 0..255 (the shadow factor 1.75, for one), so
                     ' they are clamped before conversion.
-                    NewArray(ArrayPosition + 0) = System.Convert.ToByte(Math.Max(Math.Min(OpacityR, 255), 0))   'R
-                    NewArray(ArrayPosition + 1) = System.Convert.ToByte(Math.Max(Math.Min(OpacityG, 255), 0))   'G
-                    NewArray(ArrayPosition + 2) = System.Convert.ToByte(Math.Max(Math.Min(OpacityB, 255), 0))   'B
+                    NewArray(ArrayPosition + 0) = System.Convert.ToByte(System.Math.Max(System.Math.Min(OpacityR, 255), 0))   'R
+                    NewArray(ArrayPosition + 1) = System.Convert.ToByte(System.Math.Max(System.Math.Min(OpacityG, 255), 0))   'G
+                    NewArray(ArrayPosition + 2) = System.Convert.ToByte(System.Math.Max(System.Math.Min(OpacityB, 255), 0))   'B
                     ' Alpha is converted without clamping; CByte throws OverflowException outside
                     ' 0..255.
                     If PointerSize = 4 Then NewArray(ArrayPosition + 3) = CByte(OpacityAlpha)  'A
@@ -981,12 +981,12 @@ Public Module modImaging
 
 
         If AllowExpandImageSize Then
-            Dim Rad As Double = (Math.PI / 180)
+            Dim Rad As Double = (System.Math.PI / 180)
             ' With expansion the bitmap grows to the rotated bounding box. Example: 100×50 at 90°
             ' gives 50×100; at 45° about 106×106.
-            Width = (Math.Abs(R1.Height * Math.Sin(Angle * Rad)) + Math.Abs(R1.Width * Math.Cos(Angle * Rad)))
-            Height = (Math.Abs(R1.Height * Math.Cos(Angle * Rad)) + Math.Abs(R1.Width * Math.Sin(Angle * Rad)))
-            bmInput = New Bitmap(Math.Abs(CInt(Width)), Math.Abs(CInt(Height)), bmSrc.PixelFormat)
+            Width = (System.Math.Abs(R1.Height * System.Math.Sin(Angle * Rad)) + System.Math.Abs(R1.Width * System.Math.Cos(Angle * Rad)))
+            Height = (System.Math.Abs(R1.Height * System.Math.Cos(Angle * Rad)) + System.Math.Abs(R1.Width * System.Math.Sin(Angle * Rad)))
+            bmInput = New Bitmap(System.Math.Abs(CInt(Width)), System.Math.Abs(CInt(Height)), bmSrc.PixelFormat)
         Else
             bmInput = New Bitmap(bmSrc.Width, bmSrc.Height, bmSrc.PixelFormat)
         End If

@@ -213,7 +213,7 @@ Friend Module modControls
                 ElseIf Src.Split(","c).Length >= 2 Then
                     DstObj = New Drawing.SizeF(CMon.TB.Math.modMath.myVal(Src.Split(","c)(0), lrnd), CMon.TB.Math.modMath.myVal(Src.Split(","c)(1), lrnd))
                 End If
-            Case GetType(IntPtr).Name : DstObj = New IntPtr(CMon.TB.Math.modMath.myVal(Src, False) Mod Integer.MaxValue)
+            Case GetType(IntPtr).Name : DstObj = New IntPtr(CInt(CMon.TB.Math.modMath.myVal(Src, False) Mod Integer.MaxValue))
             ' Three forms are accepted: "A;R;G;B", "A,R,G,B", or the single signed ARGB integer
             ' written by TypeToString. For example, -65536 gives opaque red.
             Case GetType(Media.Color).Name
@@ -282,6 +282,7 @@ Friend Module modControls
                             StringToType(tstr, itm)
                             l.Add(itm)
                         Next
+                        DstObj = l
                     End If
                     If TypeOf DstObj Is Generic.List(Of Point) Then
                         Dim l As New Generic.List(Of Point)
@@ -290,6 +291,7 @@ Friend Module modControls
                             StringToType(tstr, itm)
                             l.Add(itm)
                         Next
+                        DstObj = l
 
                     End If
                     If TypeOf DstObj Is Generic.List(Of Drawing.PointF) Then
@@ -299,6 +301,7 @@ Friend Module modControls
                             StringToType(tstr, itm)
                             l.Add(itm)
                         Next
+                        DstObj = l
                     End If
                     If TypeOf DstObj Is Generic.List(Of Single) Then
                         Dim l As New Generic.List(Of Single)
@@ -307,6 +310,7 @@ Friend Module modControls
                             StringToType(tstr, itm)
                             l.Add(itm)
                         Next
+                        DstObj = l
                     End If
                     If TypeOf DstObj Is Generic.List(Of Double) Then
                         Dim l As New Generic.List(Of Double)
@@ -315,6 +319,7 @@ Friend Module modControls
                             StringToType(tstr, itm)
                             l.Add(itm)
                         Next
+                        DstObj = l
 
                     End If
                     If TypeOf DstObj Is Generic.List(Of Drawing.Rectangle) Then
@@ -324,6 +329,7 @@ Friend Module modControls
                             StringToType(tstr, itm)
                             l.Add(itm)
                         Next
+                        DstObj = l
 
                     End If
                     If TypeOf DstObj Is Generic.List(Of Drawing.RectangleF) Then
@@ -333,6 +339,7 @@ Friend Module modControls
                             StringToType(tstr, itm)
                             l.Add(itm)
                         Next
+                        DstObj = l
 
                     End If
                     If TypeOf DstObj Is Generic.List(Of Size) Then
@@ -342,6 +349,7 @@ Friend Module modControls
                             StringToType(tstr, itm)
                             l.Add(itm)
                         Next
+                        DstObj = l
 
                     End If
                     If TypeOf DstObj Is Generic.List(Of Drawing.SizeF) Then
@@ -351,6 +359,7 @@ Friend Module modControls
                             StringToType(tstr, itm)
                             l.Add(itm)
                         Next
+                        DstObj = l
 
                     End If
                 ElseIf TypeOf DstObj Is IDictionary Then

@@ -251,11 +251,11 @@ Public Module MatrixReplacements
             ' 255*sqrt(0.251)=127.8, then +0.5 and Fix give 128. The end points are fixed: 0 maps
             ' to 0 and 255 maps to 255.
             For i As Integer = 0 To 255
-                ' Adding 0.5 before Fix rounds half up, and Math.Min caps at 255 so CByte cannot
+                ' Adding 0.5 before Fix rounds half up, and System.Math.Min caps at 255 so CByte cannot
                 ' overflow.
-                gammaRed(i) = CByte(Math.Min(255, CInt(Fix(255 * ((i / 255) ^ (1 / red)) + 0.5))))
-                gammaGreen(i) = CByte(Math.Min(255, CInt(Fix(255 * ((i / 255) ^ (1 / green)) + 0.5))))
-                gammaBlue(i) = CByte(Math.Min(255, CInt(Fix(255 * ((i / 255) ^ (1 / blue)) + 0.5))))
+                gammaRed(i) = CByte(System.Math.Min(255, CInt(Fix(255 * ((i / 255) ^ (1 / red)) + 0.5))))
+                gammaGreen(i) = CByte(System.Math.Min(255, CInt(Fix(255 * ((i / 255) ^ (1 / green)) + 0.5))))
+                gammaBlue(i) = CByte(System.Math.Min(255, CInt(Fix(255 * ((i / 255) ^ (1 / blue)) + 0.5))))
             Next
 
             Dim bmData As BitmapData = bm.LockBits(New Rectangle(0, 0, bm.Width, bm.Height),

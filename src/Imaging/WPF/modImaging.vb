@@ -125,8 +125,8 @@ Module modImaging
 	''' <param name="bmSrc"></param>
 	''' <returns></returns>
 	''' <remarks>More: https://stackoverflow.com/questions/22499407/how-to-display-a-bitmap-in-a-wpf-image</remarks>
-	Public Function BitmapToWpfBitmapSource(bmSrc As Drawing.Bitmap) As BitmapSource
-		Dim bmData As System.Drawing.Imaging.BitmapData = bmSrc.LockBits(New Drawing.Rectangle(0, 0, bmSrc.Width, bmSrc.Height), System.Drawing.Imaging.ImageLockMode.[ReadOnly], bmSrc.PixelFormat)
+	Public Function BitmapToWpfBitmapSource(bmSrc As System.Drawing.Bitmap) As BitmapSource
+		Dim bmData As System.Drawing.Imaging.BitmapData = bmSrc.LockBits(New System.Drawing.Rectangle(0, 0, bmSrc.Width, bmSrc.Height), System.Drawing.Imaging.ImageLockMode.[ReadOnly], bmSrc.PixelFormat)
 		Dim ws As New WriteableBitmap(bmSrc.Width, bmSrc.Height, 96, 96, PixelFormats.Bgr24, Nothing)
 
 		ws.Lock()
@@ -158,7 +158,7 @@ Module modImaging
 		Return image
 	End Function
 
-	Public Function BitmapToWpfBitmapSource(bmSrc As Drawing.Bitmap, Control As FrameworkElement) As BitmapSource
+	Public Function BitmapToWpfBitmapSource(bmSrc As System.Drawing.Bitmap, Control As FrameworkElement) As BitmapSource
 		' Always clones the source and dispatches at Normal priority.
 		Return BitmapToWpfBitmapSource(bmSrc, True, Control, DispatcherPriority.Normal)
 	End Function
@@ -199,7 +199,7 @@ Module modImaging
 	''' <param name="bm"></param>
 	''' <returns></returns>
 	<Obsolete("*Not obsolet. But check 32Bit BGR convention. I can be wrong. 11.4.2014. Detected for IconGen2 Button generator.")>
-	Public Function BitmapToWpfBitmapSource2012(bm As Drawing.Bitmap, Control As DependencyObject, Priority As DispatcherPriority) As BitmapSource
+	Public Function BitmapToWpfBitmapSource2012(bm As System.Drawing.Bitmap, Control As DependencyObject, Priority As DispatcherPriority) As BitmapSource
 		If bm Is Nothing Then Return Nothing
 		' Off the control's thread, the call is re-run on its dispatcher with a clone of bm, so
 		' that thread never shares the caller's GDI+ bitmap.
@@ -214,7 +214,7 @@ Module modImaging
 		If bm IsNot Nothing Then
 			Dim CmRect As New Int32Rect(0, 0, bm.Width, bm.Height)
 			Dim bp As Integer = CMon.TB.Imaging.BytesInPixelFormat(bm)
-			Dim Arr As Array = CMon.TB.Imaging.GetScanline(bm)
+			Dim Arr As Integer = CMon.TB.Imaging.GetScanline(bm)
 			Dim StrideToReverse = 0
 			' Only 3 and 4 bytes per pixel produce a bitmap. Any other size leaves ws Nothing, and
 			' Nothing is returned.
@@ -257,7 +257,7 @@ Module modImaging
 	End Function
 
 	Private Delegate Sub BitmapSourceDelegate(bmS As BitmapSource)
-	Private Delegate Function BitmapToWpfBitmapSourceDelegate(bm As Drawing.Bitmap, Control As DependencyObject, Priority As DispatcherPriority) As BitmapSource
+	Private Delegate Function BitmapToWpfBitmapSourceDelegate(bm As System.Drawing.Bitmap, Control As DependencyObject, Priority As DispatcherPriority) As BitmapSource
 	Private Delegate Function CreateBitmapSourceFromBitmapDelegate(stream As IO.Stream) As BitmapSource
 
 
@@ -273,7 +273,7 @@ Module modImaging
 	''' </example>
 	''' <param name="bmSrc"></param>
 	''' <remarks>More here: http://stackoverflow.com/questions/22499407/how-to-display-a-bitmap-in-a-wpf-image</remarks>
-	Public Function BitmapToWpfBitmapSource(bmSrc As Drawing.Bitmap, DoClone As Boolean, Control As DependencyObject, Priority As DispatcherPriority) As BitmapSource
+	Public Function BitmapToWpfBitmapSource(bmSrc As System.Drawing.Bitmap, DoClone As Boolean, Control As DependencyObject, Priority As DispatcherPriority) As BitmapSource
 		Dim bms2 As BitmapSource = Nothing
 		Try
 
@@ -386,19 +386,19 @@ Module modImaging
 	''' </code>
 	''' </example>
 	''' <remarks>Source https://blogs.msdn.microsoft.com/csharpfaq/2008/12/06/convert-wpf-bitmapsource-to-bitmap/</remarks>
-	Public Function WpfBitmapSourceToBitmap(source As BitmapSource, Control As DependencyObject) As Drawing.Bitmap
+	Public Function WpfBitmapSourceToBitmap(source As BitmapSource, Control As DependencyObject) As System.Drawing.Bitmap
 		Return WpfBitmapSourceToBitmap(source, Control, DispatcherPriority.Normal)
 	End Function
 	''' <summary>
 	''' A Nothing dispatcher, or a call already on its thread, converts on the calling thread.
 	''' Otherwise the call is marshalled and blocks.
 	''' </summary>
-	Public Function WpfBitmapSourceToBitmap(source As BitmapSource, Priority As DispatcherPriority, Disp As Dispatcher) As Drawing.Bitmap
+	Public Function WpfBitmapSourceToBitmap(source As BitmapSource, Priority As DispatcherPriority, Disp As Dispatcher) As System.Drawing.Bitmap
 		If source Is Nothing Then Return Nothing
-		Dim bMs As Drawing.Bitmap = Nothing
+		Dim bMs As System.Drawing.Bitmap = Nothing
 		If Disp IsNot Nothing Then
 			If Not Disp.CheckAccess() Then
-				bMs = Disp.Invoke(DirectCast(AddressOf WpfBitmapSourceToBitmapLocalThread, Func(Of BitmapSource, Drawing.Bitmap)), Priority, source)
+				bMs = Disp.Invoke(DirectCast(AddressOf WpfBitmapSourceToBitmapLocalThread, Func(Of BitmapSource, System.Drawing.Bitmap)), Priority, source)
 			Else
 				bMs = WpfBitmapSourceToBitmapLocalThread(source)
 			End If
@@ -407,14 +407,14 @@ Module modImaging
 		End If
 		Return bMs
 	End Function
-	Public Function WpfBitmapSourceToBitmap(source As BitmapSource, Control As DependencyObject, Priority As DispatcherPriority) As Drawing.Bitmap
+	Public Function WpfBitmapSourceToBitmap(source As BitmapSource, Control As DependencyObject, Priority As DispatcherPriority) As System.Drawing.Bitmap
 		If Control IsNot Nothing Then
 			Return WpfBitmapSourceToBitmap(source, Priority, Control.Dispatcher)
 		Else
 			Return WpfBitmapSourceToBitmap(source, Priority, Nothing)
 		End If
 	End Function
-	Private Function WpfBitmapSourceToBitmapLocalThread(source As BitmapSource) As Drawing.Bitmap
+	Private Function WpfBitmapSourceToBitmapLocalThread(source As BitmapSource) As System.Drawing.Bitmap
 		Dim pf As System.Drawing.Imaging.PixelFormat
 		Select Case source.Format
 			Case PixelFormats.Bgr24
@@ -443,8 +443,8 @@ Module modImaging
 				pf = System.Drawing.Imaging.PixelFormat.Format64bppArgb
 				Exit Select
 		End Select
-		Dim bmp As New Drawing.Bitmap(source.PixelWidth, source.PixelHeight, pf)
-		Dim data As System.Drawing.Imaging.BitmapData = bmp.LockBits(New Drawing.Rectangle(Drawing.Point.Empty, bmp.Size), System.Drawing.Imaging.ImageLockMode.WriteOnly, pf)
+		Dim bmp As New System.Drawing.Bitmap(source.PixelWidth, source.PixelHeight, pf)
+		Dim data As System.Drawing.Imaging.BitmapData = bmp.LockBits(New System.Drawing.Rectangle(System.Drawing.Point.Empty, bmp.Size), System.Drawing.Imaging.ImageLockMode.WriteOnly, pf)
 		' Int32Rect.Empty copies the whole image. Size is Height * Stride, and GDI+ pads rows to 4
 		' bytes, e.g. 101 px Bgr24 is 303 bytes, stride 304.
 		source.CopyPixels(Int32Rect.Empty, data.Scan0, data.Height * data.Stride, data.Stride)
