@@ -60,14 +60,14 @@ Public Module MatrixReplacements
             Dim bmData As BitmapData = bm.LockBits(New Rectangle(0, 0, bm.Width, bm.Height),
                 ImageLockMode.ReadWrite, PixelFormat.Format24bppRgb)
             Dim r, g, b, nPos As Integer
-            Dim nBPP = BytesInPixelFormat(bm)
+            Dim nBPP = BytesInPixelFormat(PixelFormat.Format24bppRgb)
             Dim scanlines As Integer = bmData.Stride
             Dim p_Scan0 As IntPtr = bmData.Scan0
             Dim nOffset As Integer = scanlines - bm.Width * 3
             Dim nWidth As Integer = bm.Width * 3
 
             For nY As Integer = 0 To bm.Height - 1
-                For nX As Integer = 0 To nWidth - 1
+                For nX As Integer = 0 To bm.Width - 1
                     ' Rows advance by Stride, not Width*3, because each locked row is padded to a
                     ' multiple of 4 bytes. For example, width 5 gives 15 pixel bytes and a stride
                     ' of 16.
@@ -99,7 +99,7 @@ Public Module MatrixReplacements
             Dim scanlines As Integer = bmData.Stride
             Dim p_Scan0 As IntPtr = bmData.Scan0
             Dim position As Integer
-            Dim nBPP = BytesInPixelFormat(bm)
+            Dim nBPP = BytesInPixelFormat(PixelFormat.Format24bppRgb)
             Dim nOffset As Integer = scanlines - bm.Width * 3
             Dim red As Byte, green As Byte, blue As Byte
             For j As Integer = 0 To bm.Height - 1
@@ -132,14 +132,14 @@ Public Module MatrixReplacements
             ' locking or changing the bitmap.
             If nBrightness < -255 OrElse nBrightness > 255 Then Return False
             Dim r, g, b, nPos As Integer
-            Dim nBPP = BytesInPixelFormat(bm)
+            Dim nBPP = BytesInPixelFormat(PixelFormat.Format24bppRgb)
             Dim bmData As BitmapData = bm.LockBits(New Rectangle(0, 0, bm.Width, bm.Height), ImageLockMode.ReadWrite, PixelFormat.Format24bppRgb)
             Dim scanlines As Integer = bmData.Stride
             Dim p_Scan0 As IntPtr = bmData.Scan0
             Dim nOffset As Integer = scanlines - bm.Width * 3
             Dim nWidth As Integer = bm.Width * 3
             For nY As Integer = 0 To bm.Height - 1
-                For nX As Integer = 0 To nWidth - 1
+                For nX As Integer = 0 To bm.Width - 1
                     nPos = nY * bmData.Stride + (nX * nBPP)
                     r = System.Runtime.InteropServices.Marshal.ReadByte(bmData.Scan0, nPos + 2)
                     g = System.Runtime.InteropServices.Marshal.ReadByte(bmData.Scan0, nPos + 1)
@@ -177,7 +177,7 @@ Public Module MatrixReplacements
             If nContrast < -100 Then Return False
             If nContrast > 100 Then Return False
             Dim r, g, b, nPos As Integer
-            Dim nBPP = BytesInPixelFormat(bm)
+            Dim nBPP = BytesInPixelFormat(PixelFormat.Format24bppRgb)
             Dim pixel = 0.0
             ' The factor is squared: +50 gives 1.5^2=2.25, -50 gives 0.25, 0 gives 1 (no change),
             ' and -100 gives 0.
@@ -251,7 +251,7 @@ Public Module MatrixReplacements
             ' 255*sqrt(0.251)=127.8, then +0.5 and Fix give 128. The end points are fixed: 0 maps
             ' to 0 and 255 maps to 255.
             For i As Integer = 0 To 255
-                ' Adding 0.5 before Fix rounds half up, and System.Math.Min caps at 255 so CByte cannot
+                ' Adding 0.5 before Fix rounds half up, and Math.Min caps at 255 so CByte cannot
                 ' overflow.
                 gammaRed(i) = CByte(System.Math.Min(255, CInt(Fix(255 * ((i / 255) ^ (1 / red)) + 0.5))))
                 gammaGreen(i) = CByte(System.Math.Min(255, CInt(Fix(255 * ((i / 255) ^ (1 / green)) + 0.5))))
@@ -260,7 +260,18 @@ Public Module MatrixReplacements
 
             Dim bmData As BitmapData = bm.LockBits(New Rectangle(0, 0, bm.Width, bm.Height),
                                            ImageLockMode.ReadWrite, PixelFormat.Format24bppRgb)
-            Return False
+            Dim nBPP = BytesInPixelFormat(PixelFormat.Format24bppRgb)
+            Dim nPos As Integer
+            For nY As Integer = 0 To bm.Height - 1
+                For nX As Integer = 0 To bm.Width - 1
+                    nPos = nY * bmData.Stride + (nX * nBPP)
+                    System.Runtime.InteropServices.Marshal.WriteByte(bmData.Scan0, nPos + 2, gammaRed(System.Runtime.InteropServices.Marshal.ReadByte(bmData.Scan0, nPos + 2)))
+                    System.Runtime.InteropServices.Marshal.WriteByte(bmData.Scan0, nPos + 1, gammaGreen(System.Runtime.InteropServices.Marshal.ReadByte(bmData.Scan0, nPos + 1)))
+                    System.Runtime.InteropServices.Marshal.WriteByte(bmData.Scan0, nPos + 0, gammaBlue(System.Runtime.InteropServices.Marshal.ReadByte(bmData.Scan0, nPos + 0)))
+                Next
+            Next
+            bm.UnlockBits(bmData)
+            Return True
         End Function
 
         ''' <summary>
