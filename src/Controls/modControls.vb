@@ -115,10 +115,10 @@ Namespace Controls
                                 tb.SelectionStart = sIndex
                                 tb.SelectionLength = 1
 
-                                Alignment = tb.SelectionAlignment
+                                If sIndex < tb.TextLength Then Alignment = tb.SelectionAlignment
                                 sText = tb.SelectedText
-                                sFont = tb.SelectionFont
-                                selColor = tb.SelectionColor
+                                If sIndex < tb.TextLength Then sFont = tb.SelectionFont
+                                If sIndex < tb.TextLength Then selColor = tb.SelectionColor
                                 sBrush.Color = selColor
 
                                 Dim iTextLinesFilled, iTextChars As Integer

@@ -110,10 +110,11 @@ Public Module modImaging
                             RtbTemp.SelectionStart = CharCounter
                             RtbTemp.SelectionLength = 1
 
-                            Alignment = RtbTemp.SelectionAlignment
+                            ' At the end of the text the attributes of the previous character stay.
+                            If CharCounter < RtbTemp.TextLength Then Alignment = RtbTemp.SelectionAlignment
                             CharSelected = RtbTemp.SelectedText
-                            CharFont = RtbTemp.SelectionFont
-                            CharColor = RtbTemp.SelectionColor
+                            If CharCounter < RtbTemp.TextLength Then CharFont = RtbTemp.SelectionFont
+                            If CharCounter < RtbTemp.TextLength Then CharColor = RtbTemp.SelectionColor
                             SpacerPosBrush.Color = CharColor
 
                             ReturnCodeMeasureString = 0
