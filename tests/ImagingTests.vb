@@ -193,6 +193,7 @@ Public Class ImagingTests
         Dim ico As Icon = modImaging.IconFromBitmap(Filled(16, 16, Color.Green))
         Assert.Equal(New Size(16, 16), ico.Size)
         Assert.Null(modImaging.IconFromBitmap(CType(Nothing, Bitmap)))
+        Assert.Equal(New Size(16, 16), modImaging.IconFromBitmap(CType(Filled(16, 16, Color.Green), Image)).Size)
         Dim file As String = IO.Path.GetTempFileName()
         Assert.Equal(New Size(16, 16), modImaging.ImageFromAssociatedFile(New IO.FileInfo(file)).Size)
         Assert.Equal(New Size(32, 24), modImaging.ImageFromAssociatedFile(New IO.FileInfo(file), New Size(32, 24)).Size)

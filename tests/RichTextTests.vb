@@ -47,6 +47,9 @@ Public Class RichTextTests
         modControls.RichTextBoxToBitmap(Box(), bm, Nothing, before, after)
         CheckRendered(bm)
         Assert.True(after > before)
+        Dim bm2 As Bitmap = White()
+        modControls.RichTextBoxToBitmap(Box(), bm2)
+        CheckRendered(bm2)
     End Sub
 
     <Fact>
