@@ -7,7 +7,7 @@ Public Class CaptureTests
         Dim f As New Form With {.FormBorderStyle = FormBorderStyle.None, .StartPosition = FormStartPosition.Manual,
                                 .Location = New Point(100, 120), .Size = New Size(160, 90), .BackColor = Color.FromArgb(30, 160, 90)}
         f.Show()
-        For i As Integer = 1 To 20
+        For i As Integer = 1 To 50
             Application.DoEvents()
             Threading.Thread.Sleep(20)
         Next
