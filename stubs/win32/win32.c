@@ -89,18 +89,19 @@ intptr_t CreateCompatibleBitmap(intptr_t hDC, int nWidth, int nHeight)
 
 int DeleteObject(intptr_t hObject) { return hObject && GdipDisposeImage((void *)hObject) == 0; }
 
-static int mask_shift(unsigned long mask)
+/* Where a colour channel lies in an X pixel, worked out once for each image. */
+typedef struct { unsigned long mask; int shift; unsigned long max; } Channel;
+
+static Channel channel_of(unsigned long mask)
 {
-    int s = 0;
-    while (mask && !(mask & 1)) { mask >>= 1; s++; }
-    return s;
+    Channel c = { mask, 0, mask };
+    while (c.max && !(c.max & 1)) { c.max >>= 1; c.shift++; }
+    return c;
 }
 
-static unsigned channel(unsigned long pixel, unsigned long mask)
+static unsigned channel(unsigned long pixel, Channel c)
 {
-    unsigned long v = (pixel & mask) >> mask_shift(mask);
-    unsigned long max = mask >> mask_shift(mask);
-    return max ? (unsigned)(v * 255 / max) : 0;
+    return c.max ? (unsigned)(((pixel & c.mask) >> c.shift) * 255 / c.max) : 0;
 }
 
 /* Copies the source window's pixels into the bitmap selected into the destination context. */
@@ -115,11 +116,11 @@ int BitBlt(intptr_t hdcDest, int nXDest, int nYDest, int nWidth, int nHeight,
     XImage *img = XGetImage(d, (Window)hdcSrc, nXSrc, nYSrc, nWidth, nHeight, AllPlanes, ZPixmap);
     end_x(old);
     if (!img) return 0;
+    Channel red = channel_of(img->red_mask), green = channel_of(img->green_mask), blue = channel_of(img->blue_mask);
     for (int y = 0; y < nHeight; y++)
         for (int x = 0; x < nWidth; x++) {
             unsigned long p = XGetPixel(img, x, y);
-            uint32_t argb = 0xFF000000u | channel(p, img->red_mask) << 16
-                          | channel(p, img->green_mask) << 8 | channel(p, img->blue_mask);
+            uint32_t argb = 0xFF000000u | channel(p, red) << 16 | channel(p, green) << 8 | channel(p, blue);
             GdipBitmapSetPixel(dc->selected, nXDest + x, nYDest + y, argb);
         }
     XDestroyImage(img);
