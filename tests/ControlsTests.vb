@@ -25,6 +25,12 @@ Public Class ControlsTests
         Assert.Equal(New Point(3, 4), modControls.StringToType(modControls.TypeToString(New Point(3, 4)), GetType(Point)))
         Assert.Equal(1.25F, modControls.StringToType(modControls.TypeToString(1.25F), GetType(Single)))
         Assert.Equal(True, modControls.StringToType(modControls.TypeToString(True), GetType(Boolean)))
+        ' A list comes back with its own elements, not one more for the closing separator.
+        Dim lst As Object = New List(Of Integer)
+        modControls.StringToType(modControls.TypeToString(New List(Of Integer) From {1, 2}), lst)
+        Assert.Equal(New List(Of Integer) From {1, 2}, lst)
+        modControls.StringToType(modControls.TypeToString(New List(Of Integer)), lst)
+        Assert.Empty(CType(lst, List(Of Integer)))
     End Sub
 
     <Fact>
@@ -77,6 +83,13 @@ Public Class ControlsTests
         Dim dic As Object = New Dictionary(Of String, Object)
         modControls.StringToType("a|1|b|x|a|2|", dic)
         Assert.Equal({"a", "b"}, CType(dic, Dictionary(Of String, Object)).Keys.ToArray)
+        ' The text carries no types: the values come back as their text.
+        Assert.Equal({"1", "x"}, CType(dic, Dictionary(Of String, Object)).Values.ToArray)
+        ' With only the type, lists, dictionaries, pens and brushes are read too.
+        Assert.Equal(New List(Of Integer) From {1, 2}, modControls.StringToType("1|2|", GetType(List(Of Integer))))
+        Assert.Equal({"a"}, CType(modControls.StringToType("a|1|", GetType(Dictionary(Of String, Object))), Dictionary(Of String, Object)).Keys.ToArray)
+        Assert.Equal(DashStyle.Dash, CType(modControls.StringToType("-65536;2;1", GetType(Pen)), Pen).DashStyle)
+        Assert.Equal(Color.Blue.ToArgb, CType(modControls.StringToType("-16776961", GetType(SolidBrush)), SolidBrush).Color.ToArgb)
 
         Dim pn As Object = New Pen(Color.Black)
         modControls.StringToType("-65536;2;1", pn)
@@ -150,10 +163,10 @@ Public Class ControlsTests
             l = Nothing
             modControls.MyGetControl(f, Nothing, l)
             Assert.Equal(4, l.Count)
-            ' Stopping at the first match skips its children.
+            ' Stopping at the first match.
             l = Nothing
             modControls.MyGetControl(f, Nothing, l, True)
-            Assert.Equal({CType(f.pnlMain, Control), f.btnOk}, l)
+            Assert.Equal({CType(f.pnlMain, Control)}, l)
         End Using
     End Sub
 

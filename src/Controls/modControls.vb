@@ -62,12 +62,13 @@ Namespace Controls
 
             tb.Rtf = RtbBase.Rtf
 
+            Dim OwnDummy As Boolean = RtbDummy Is Nothing
             If RtbDummy Is Nothing Then RtbDummy = New RichTextBox
 
             Dim iStart As Integer = 0
 
             For i As Integer = 0 To tb.TextLength - 1
-                If tb.Text.Substring(i) = vbCr Then
+                If Mid(tb.Text, i + 1, 1) = vbCr Then
                     tb.SelectionStart = i
                     tb.SelectionLength = 1
                     tb.SelectedText = String.Empty
@@ -75,6 +76,7 @@ Namespace Controls
                 End If
             Next
 
+            sf.Dispose()
             sf = StringFormat.GenericTypographic
             sf.Trimming = StringTrimming.None
             sf.FormatFlags = StringFormatFlags.MeasureTrailingSpaces
@@ -205,6 +207,9 @@ Namespace Controls
             End Using
 
 
+            tb.Dispose()
+            sBrush.Dispose()
+            If OwnDummy Then RtbDummy.Dispose()
         End Sub
 
         <MethodImpl(MethodImplOptions.NoOptimization)>
@@ -337,6 +342,8 @@ Namespace Controls
         <MethodImpl(MethodImplOptions.NoOptimization)>
         Private Function StringToType(Src As String, ByRef DstObj As Object, DestinationType As Type) As Object
             If Src Is Nothing Then Return Nothing
+            If DstObj Is Nothing AndAlso (GetType(IList).IsAssignableFrom(DestinationType) OrElse GetType(IDictionary).IsAssignableFrom(DestinationType)) AndAlso DestinationType.GetConstructor(Type.EmptyTypes) IsNot Nothing Then DstObj = Activator.CreateInstance(DestinationType)
+            If DstObj Is Nothing AndAlso (DestinationType Is GetType(Drawing.Pen) OrElse DestinationType Is GetType(Drawing.SolidBrush)) Then DstObj = Activator.CreateInstance(DestinationType, Drawing.Color.Empty)
             If DstObj Is Nothing Then DstObj = New Object
             Dim ign_case As Boolean = True
 
@@ -447,7 +454,7 @@ Namespace Controls
                         System.ComponentModel.TypeDescriptor.GetReflectionType(DstObj)
                         If TypeOf DstObj Is List(Of Integer) Then
                             Dim l As New List(Of Integer)
-                            For Each i As String In Src.Split("|")
+                            For Each i As String In Src.Split(New Char() {"|"c}, StringSplitOptions.RemoveEmptyEntries)
                                 Dim k As Integer
                                 StringToType(i, k)
                                 l.Add(k)
@@ -456,7 +463,7 @@ Namespace Controls
                         End If
                         If TypeOf DstObj Is List(Of Point) Then
                             Dim l As New List(Of Point)
-                            For Each i As String In Src.Split("|")
+                            For Each i As String In Src.Split(New Char() {"|"c}, StringSplitOptions.RemoveEmptyEntries)
                                 Dim k As Point
                                 StringToType(i, k)
                                 l.Add(k)
@@ -465,7 +472,7 @@ Namespace Controls
                         End If
                         If TypeOf DstObj Is List(Of PointF) Then
                             Dim l As New List(Of PointF)
-                            For Each i As String In Src.Split("|")
+                            For Each i As String In Src.Split(New Char() {"|"c}, StringSplitOptions.RemoveEmptyEntries)
                                 Dim k As PointF
                                 StringToType(i, k)
                                 l.Add(k)
@@ -474,7 +481,7 @@ Namespace Controls
                         End If
                         If TypeOf DstObj Is List(Of Single) Then
                             Dim l As New List(Of Single)
-                            For Each i As String In Src.Split("|")
+                            For Each i As String In Src.Split(New Char() {"|"c}, StringSplitOptions.RemoveEmptyEntries)
                                 Dim k As Single
                                 StringToType(i, k)
                                 l.Add(k)
@@ -483,7 +490,7 @@ Namespace Controls
                         End If
                         If TypeOf DstObj Is List(Of Double) Then
                             Dim l As New List(Of Double)
-                            For Each i As String In Src.Split("|")
+                            For Each i As String In Src.Split(New Char() {"|"c}, StringSplitOptions.RemoveEmptyEntries)
                                 Dim k As Double
                                 StringToType(i, k)
                                 l.Add(k)
@@ -492,7 +499,7 @@ Namespace Controls
                         End If
                         If TypeOf DstObj Is List(Of Rectangle) Then
                             Dim l As New List(Of Rectangle)
-                            For Each i As String In Src.Split("|")
+                            For Each i As String In Src.Split(New Char() {"|"c}, StringSplitOptions.RemoveEmptyEntries)
                                 Dim k As Rectangle
                                 StringToType(i, k)
                                 l.Add(k)
@@ -501,7 +508,7 @@ Namespace Controls
                         End If
                         If TypeOf DstObj Is List(Of RectangleF) Then
                             Dim l As New List(Of RectangleF)
-                            For Each i As String In Src.Split("|")
+                            For Each i As String In Src.Split(New Char() {"|"c}, StringSplitOptions.RemoveEmptyEntries)
                                 Dim k As RectangleF
                                 StringToType(i, k)
                                 l.Add(k)
@@ -510,7 +517,7 @@ Namespace Controls
                         End If
                         If TypeOf DstObj Is List(Of Size) Then
                             Dim l As New List(Of Size)
-                            For Each i As String In Src.Split("|")
+                            For Each i As String In Src.Split(New Char() {"|"c}, StringSplitOptions.RemoveEmptyEntries)
                                 Dim k As Size
                                 StringToType(i, k)
                                 l.Add(k)
@@ -519,7 +526,7 @@ Namespace Controls
                         End If
                         If TypeOf DstObj Is List(Of SizeF) Then
                             Dim l As New List(Of SizeF)
-                            For Each i As String In Src.Split("|")
+                            For Each i As String In Src.Split(New Char() {"|"c}, StringSplitOptions.RemoveEmptyEntries)
                                 Dim k As SizeF
                                 StringToType(i, k)
                                 l.Add(k)
@@ -535,7 +542,7 @@ Namespace Controls
                                 For i As Integer = 0 To Src.Split("|").Length - 2 Step 2
                                     s = Src.Split("|")(i)
                                     d = Src.Split("|")(i + 1)
-                                    Dim o As Object = Nothing
+                                    Dim o As Object = String.Empty
                                     StringToType(d, o)
                                     If l.ContainsKey(s) = False Then
                                         l.Add(s, o)
@@ -550,8 +557,9 @@ Namespace Controls
                     ElseIf TypeOf DstObj Is Drawing.Pen Then
                         Dim l As New Drawing.Pen(Drawing.Color.Empty)
                         Dim iValue As Integer
+                        Dim sValue As Single
                         l.Color = Drawing.Color.FromArgb(CInt(StringToType(Src.Split(";")(0), iValue)))
-                        l.Width = CType(StringToType(Src.Split(";")(1), iValue), Single)
+                        l.Width = CType(StringToType(Src.Split(";")(1), sValue), Single)
                         l.DashStyle = CType(StringToType(Src.Split(";")(2), iValue), System.Drawing.Drawing2D.DashStyle)
                         DstObj = l
 
@@ -678,7 +686,8 @@ Namespace Controls
                             Ein = True
                         End If
                     End If
-                    If Ein = False Then MyGetControl(c, Key, L)
+                    If Ein = False Then Ein = MyGetControl(c, Key, L, ReturnAtFirstElement) AndAlso ReturnAtFirstElement
+                    If Ein Then Exit For
                 Next
             End If
             If L.Count - 1 > -1 Then

@@ -103,7 +103,8 @@ Friend Module modControls
                         Dim l As Generic.Dictionary(Of String, Object) = CType(Src, Generic.Dictionary(Of String, Object))
                         For Each itm As String In l.Keys
                             Dim obj As Object = l(itm)
-                            Dim ot As String = obj.GetType.ToString
+                            ' A Nothing value is written as System.Object, which reads back as Nothing.
+                            Dim ot As String = If(obj Is Nothing, GetType(Object), obj.GetType).ToString
                             retS &= itm & "|" & ot & "|" & TypeToString(obj) & "|"
                         Next
                     Else
@@ -125,9 +126,10 @@ Friend Module modControls
     End Function
 
     ''' <summary>
-    ''' With only a type, the destination starts as a plain Object, so the TypeOf checks for
-    ''' System.Windows.Point, Size and Media.Color fail and the Drawing types are built. Enums and
-    ''' types with no case come back as Nothing.
+    ''' With only a type, lists, dictionaries, pens and brushes start as a new one, and any other
+    ''' destination as a plain Object, so the TypeOf checks for System.Windows.Point, Size and
+    ''' Media.Color fail and the Drawing types are built. Enums and types with no case come back as
+    ''' Nothing.
     ''' </summary>
     Public Function StringToType(ByVal Src As String, ByVal DestinationType As Type) As Object
         Return StringToType(Src, Nothing, DestinationType)
@@ -146,6 +148,8 @@ Friend Module modControls
         ' A Nothing source returns Nothing and leaves DstObj unchanged.
         If Src Is Nothing Then Return Nothing
         Dim lrnd As Boolean
+        If DstObj Is Nothing AndAlso (GetType(IList).IsAssignableFrom(DestinationType) OrElse GetType(IDictionary).IsAssignableFrom(DestinationType)) AndAlso DestinationType.GetConstructor(Type.EmptyTypes) IsNot Nothing Then DstObj = Activator.CreateInstance(DestinationType)
+        If DstObj Is Nothing AndAlso (DestinationType Is GetType(Drawing.Pen) OrElse DestinationType Is GetType(Drawing.SolidBrush)) Then DstObj = Activator.CreateInstance(DestinationType, Drawing.Color.Empty)
         If DstObj Is Nothing Then DstObj = New Object
         lrnd = True
         Dim tn As String = DestinationType.Name
@@ -277,7 +281,7 @@ Friend Module modControls
                     Dim t As Type = ComponentModel.TypeDescriptor.GetReflectionType(DstObj)
                     If TypeOf DstObj Is Generic.List(Of Integer) Then
                         Dim l As New Generic.List(Of Integer)
-                        For Each tstr As String In Src.Split("|"c)
+                        For Each tstr As String In Src.Split(New Char() {"|"c}, StringSplitOptions.RemoveEmptyEntries)
                             Dim itm As Integer
                             StringToType(tstr, itm)
                             l.Add(itm)
@@ -286,7 +290,7 @@ Friend Module modControls
                     End If
                     If TypeOf DstObj Is Generic.List(Of Point) Then
                         Dim l As New Generic.List(Of Point)
-                        For Each tstr As String In Src.Split("|"c)
+                        For Each tstr As String In Src.Split(New Char() {"|"c}, StringSplitOptions.RemoveEmptyEntries)
                             Dim itm As Point
                             StringToType(tstr, itm)
                             l.Add(itm)
@@ -296,7 +300,7 @@ Friend Module modControls
                     End If
                     If TypeOf DstObj Is Generic.List(Of Drawing.PointF) Then
                         Dim l As New Generic.List(Of Drawing.PointF)
-                        For Each tstr As String In Src.Split("|"c)
+                        For Each tstr As String In Src.Split(New Char() {"|"c}, StringSplitOptions.RemoveEmptyEntries)
                             Dim itm As Drawing.PointF
                             StringToType(tstr, itm)
                             l.Add(itm)
@@ -305,7 +309,7 @@ Friend Module modControls
                     End If
                     If TypeOf DstObj Is Generic.List(Of Single) Then
                         Dim l As New Generic.List(Of Single)
-                        For Each tstr As String In Src.Split("|"c)
+                        For Each tstr As String In Src.Split(New Char() {"|"c}, StringSplitOptions.RemoveEmptyEntries)
                             Dim itm As Single
                             StringToType(tstr, itm)
                             l.Add(itm)
@@ -314,7 +318,7 @@ Friend Module modControls
                     End If
                     If TypeOf DstObj Is Generic.List(Of Double) Then
                         Dim l As New Generic.List(Of Double)
-                        For Each tstr As String In Src.Split("|"c)
+                        For Each tstr As String In Src.Split(New Char() {"|"c}, StringSplitOptions.RemoveEmptyEntries)
                             Dim itm As Double
                             StringToType(tstr, itm)
                             l.Add(itm)
@@ -324,7 +328,7 @@ Friend Module modControls
                     End If
                     If TypeOf DstObj Is Generic.List(Of Drawing.Rectangle) Then
                         Dim l As New Generic.List(Of Drawing.Rectangle)
-                        For Each tstr As String In Src.Split("|"c)
+                        For Each tstr As String In Src.Split(New Char() {"|"c}, StringSplitOptions.RemoveEmptyEntries)
                             Dim itm As New Drawing.Rectangle
                             StringToType(tstr, itm)
                             l.Add(itm)
@@ -334,7 +338,7 @@ Friend Module modControls
                     End If
                     If TypeOf DstObj Is Generic.List(Of Drawing.RectangleF) Then
                         Dim l As New Generic.List(Of Drawing.RectangleF)
-                        For Each tstr As String In Src.Split("|"c)
+                        For Each tstr As String In Src.Split(New Char() {"|"c}, StringSplitOptions.RemoveEmptyEntries)
                             Dim itm As New Drawing.RectangleF
                             StringToType(tstr, itm)
                             l.Add(itm)
@@ -344,7 +348,7 @@ Friend Module modControls
                     End If
                     If TypeOf DstObj Is Generic.List(Of Size) Then
                         Dim l As New Generic.List(Of Size)
-                        For Each tstr As String In Src.Split("|"c)
+                        For Each tstr As String In Src.Split(New Char() {"|"c}, StringSplitOptions.RemoveEmptyEntries)
                             Dim itm As New Size
                             StringToType(tstr, itm)
                             l.Add(itm)
@@ -354,7 +358,7 @@ Friend Module modControls
                     End If
                     If TypeOf DstObj Is Generic.List(Of Drawing.SizeF) Then
                         Dim l As New Generic.List(Of Drawing.SizeF)
-                        For Each tstr As String In Src.Split("|"c)
+                        For Each tstr As String In Src.Split(New Char() {"|"c}, StringSplitOptions.RemoveEmptyEntries)
                             Dim itm As New Drawing.SizeF
                             StringToType(tstr, itm)
                             l.Add(itm)
@@ -394,10 +398,11 @@ Friend Module modControls
                     End If
                 ElseIf TypeOf DstObj Is Drawing.Pen Then
                     Dim pnVal As Integer
+                    Dim pnWidth As Single
                     Dim pn As New Drawing.Pen(Drawing.Color.Empty)
-                    ' Each field is read through an Integer, so a width of "1.5" becomes 2.
+                    ' Colour and dash style are read through an Integer, the width through a Single.
                     pn.Color = Drawing.Color.FromArgb(StringToType(Src.Split(";"c)(0), pnVal))
-                    pn.Width = StringToType(Src.Split(";"c)(1), pnVal)
+                    pn.Width = StringToType(Src.Split(";"c)(1), pnWidth)
                     pn.DashStyle = StringToType(Src.Split(";"c)(2), pnVal)
                     DstObj = pn
                 ElseIf TypeOf DstObj Is Drawing.SolidBrush Then
