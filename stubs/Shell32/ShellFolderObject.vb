@@ -134,7 +134,8 @@ Public Class ShellFolderObject
     End Sub
 
     ' FolderItem.GetFolder hands the folder out as IDispatch; no type information is served.
-    Private Function GetTypeInfoCount() As Integer Implements IDispatch.GetTypeInfoCount
+    Private Function GetTypeInfoCount(ByRef pctinfo As Integer) As Integer Implements IDispatch.GetTypeInfoCount
+        pctinfo = 0
         Return 0
     End Function
 

@@ -87,9 +87,9 @@ End Interface
 ''' </summary>
 <Guid("00020400-0000-0000-C000-000000000046"), InterfaceType(ComInterfaceType.InterfaceIsIUnknown)> _
 Public Interface IDispatch
-    <PreserveSig()> Function GetTypeInfoCount() As Integer
+    <PreserveSig()> Function GetTypeInfoCount(<Out()> ByRef pctinfo As Integer) As Integer
     Function GetTypeInfo(<MarshalAs(UnmanagedType.U4)> ByVal iTInfo As Integer, <MarshalAs(UnmanagedType.U4)> ByVal lcid As Integer) As System.Runtime.InteropServices.ComTypes.ITypeInfo
-    <PreserveSig()> Function GetIDsOfNames(ByRef riid As Guid, ByVal rgsNames() As String, <MarshalAs(UnmanagedType.U4)> ByVal cNames As Integer, <MarshalAs(UnmanagedType.U4)> ByVal lcid As Integer, ByVal rgDispId() As Integer) As Integer
+    <PreserveSig()> Function GetIDsOfNames(ByRef riid As Guid, <MarshalAs(UnmanagedType.LPArray, ArraySubType:=UnmanagedType.LPWStr)> ByVal rgsNames() As String, <MarshalAs(UnmanagedType.U4)> ByVal cNames As Integer, <MarshalAs(UnmanagedType.U4)> ByVal lcid As Integer, <MarshalAs(UnmanagedType.LPArray), Out()> ByVal rgDispId() As Integer) As Integer
     <PreserveSig()> Function Invoke(ByVal dispIdMember As Integer, ByRef riid As Guid, <MarshalAs(UnmanagedType.U4)> ByVal lcid As Integer, <MarshalAs(UnmanagedType.U4)> ByVal dwFlags As Integer, ByRef pDispParams As System.Runtime.InteropServices.ComTypes.DISPPARAMS, <Out()> ByVal pVarResult() As Object, ByRef pExcepInfo As System.Runtime.InteropServices.ComTypes.EXCEPINFO, <Out()> ByVal pArgErr() As IntPtr) As Integer
 End Interface
 
