@@ -42,8 +42,9 @@ Public Module MatrixReplacements
             graphics.DrawImage(source, New Rectangle(0, 0, source.Width, source.Height), _
                0, 0, source.Width, source.Height, GraphicsUnit.Pixel, attributes)
 
-            ' Releases the drawing context; only the bitmap is handed back.
+            ' Releases the drawing context and the attributes; only the bitmap is handed back.
             graphics.Dispose()
+            attributes.Dispose()
 
             Return oBitmap
 

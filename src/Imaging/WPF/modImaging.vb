@@ -126,7 +126,8 @@ Module modImaging
 	''' <returns></returns>
 	''' <remarks>More: https://stackoverflow.com/questions/22499407/how-to-display-a-bitmap-in-a-wpf-image</remarks>
 	Public Function BitmapToWpfBitmapSource(bmSrc As System.Drawing.Bitmap) As BitmapSource
-		Dim bmData As System.Drawing.Imaging.BitmapData = bmSrc.LockBits(New System.Drawing.Rectangle(0, 0, bmSrc.Width, bmSrc.Height), System.Drawing.Imaging.ImageLockMode.[ReadOnly], bmSrc.PixelFormat)
+		' Locked as 24bppRgb, GDI+ hands over the pixels in the Bgr24 layout of the target.
+		Dim bmData As System.Drawing.Imaging.BitmapData = bmSrc.LockBits(New System.Drawing.Rectangle(0, 0, bmSrc.Width, bmSrc.Height), System.Drawing.Imaging.ImageLockMode.[ReadOnly], System.Drawing.Imaging.PixelFormat.Format24bppRgb)
 		Dim ws As New WriteableBitmap(bmSrc.Width, bmSrc.Height, 96, 96, PixelFormats.Bgr24, Nothing)
 
 		ws.Lock()
@@ -147,14 +148,17 @@ Module modImaging
 		Dim image As New System.Windows.Media.Imaging.BitmapImage
 		Dim imageStream As IO.FileStream = System.IO.File.OpenRead(fi.FullName)
 
-		image.BeginInit()
-		' OnLoad must be set before EndInit so the pixels are decoded into memory there; only then
-		' can the stream be closed below without leaving the file locked or the image empty.
-		image.CacheOption = System.Windows.Media.Imaging.BitmapCacheOption.OnLoad
-		image.StreamSource = imageStream
-		image.EndInit()
-		imageStream.Close()
-		imageStream.Dispose()
+		Try
+			image.BeginInit()
+			' OnLoad must be set before EndInit so the pixels are decoded into memory there; only then
+			' can the stream be closed below without leaving the file locked or the image empty.
+			image.CacheOption = System.Windows.Media.Imaging.BitmapCacheOption.OnLoad
+			image.StreamSource = imageStream
+			image.EndInit()
+		Finally
+			imageStream.Close()
+			imageStream.Dispose()
+		End Try
 		Return image
 	End Function
 
@@ -205,7 +209,9 @@ Module modImaging
 		' that thread never shares the caller's GDI+ bitmap.
 		If Control IsNot Nothing AndAlso Not Control.Dispatcher.CheckAccess() Then
 			Dim Del As New BitmapToWpfBitmapSourceDelegate(AddressOf BitmapToWpfBitmapSource2012)
-			Return Control.Dispatcher.Invoke(Del, Priority, bm.Clone, Control, Priority)
+			Using bmClone As System.Drawing.Bitmap = bm.Clone
+				Return Control.Dispatcher.Invoke(Del, Priority, bmClone, Control, Priority)
+			End Using
 
 		End If
 
@@ -316,6 +322,7 @@ Module modImaging
 				' no longer written.
 				If DoClone Then FreezeAsync(bms2)
 			End Using
+			If DoClone Then bmSrc.Dispose()
 		Catch ase As Exception
 			ase = ase
 		End Try
@@ -442,6 +449,10 @@ Module modImaging
 			Case PixelFormats.Rgba64
 				pf = System.Drawing.Imaging.PixelFormat.Format64bppArgb
 				Exit Select
+			Case Else
+				' Any other format is converted to Bgra32 first.
+				source = New FormatConvertedBitmap(source, PixelFormats.Bgra32, Nothing, 0)
+				pf = System.Drawing.Imaging.PixelFormat.Format32bppArgb
 		End Select
 		Dim bmp As New System.Drawing.Bitmap(source.PixelWidth, source.PixelHeight, pf)
 		Dim data As System.Drawing.Imaging.BitmapData = bmp.LockBits(New System.Drawing.Rectangle(System.Drawing.Point.Empty, bmp.Size), System.Drawing.Imaging.ImageLockMode.WriteOnly, pf)
