@@ -150,8 +150,7 @@ Public Class ImagingTests
         Dim info As modImaging.ImageDataInfoStructure = modImaging.Bitmap_To_ImageDataInfoStructure(src)
         Assert.Equal(0, info.ErrorNumberOfFunction)
         Assert.Equal({3, 2, 12, 24, 4, 3}, {info.ImageWidth, info.ImageHeight, info.ImageStrideCurrent, info.ImageDataByteLenght, info.BitsPerPixelSource, info.BitsPerPixelCurrent})
-        ' The structure points into an array that nothing keeps alive: read the bitmap at once
-        ' (its first pixel: libgdiplus steps 4 bytes a pixel through such 24bpp memory).
+        ' Read back the first pixel: libgdiplus steps 4 bytes a pixel through such 24bpp memory.
         Dim bm As Bitmap = modImaging.ImageDataInfoStructure_To_Bitmap(info)
         Dim c As Color = bm.GetPixel(0, 0)
         Assert.Equal(New Size(3, 2), bm.Size)
@@ -265,6 +264,12 @@ Public Class ImagingTests
         Assert.Null(modImaging.CreateReScaledImage(Nothing, 50))
     End Sub
 
+    <Runtime.CompilerServices.MethodImpl(Runtime.CompilerServices.MethodImplOptions.NoInlining)>
+    Private Shared Function Share(ByRef px As Byte()()) As Bitmap
+        px = {New Byte() {3, 2, 1, 255, 3, 2, 1, 255}}
+        Return modImaging.ArrayToBitmapData(px(0), New Size(2, 1), PixelFormat.Format32bppArgb, 8, False)
+    End Function
+
     <Fact>
     Public Sub PixelArrays()
         Dim src As Bitmap = Filled(10, 10, Color.FromArgb(1, 2, 3), PixelFormat.Format24bppRgb)
@@ -284,6 +289,13 @@ Public Class ImagingTests
         Dim shared1 As Bitmap = modImaging.ArrayToBitmapData(arr, New Size(10, 10), PixelFormat.Format24bppRgb, 32, False)
         Assert.Equal(New Size(10, 10), shared1.Size)
         Assert.Equal(Color.FromArgb(1, 2, 3).ToArgb, shared1.GetPixel(0, 0).ToArgb)
+        ' It goes on sharing the array after a collection (made and held elsewhere, so that the
+        ' collector is free to move it).
+        Dim px As Byte()() = Nothing
+        Dim shared2 As Bitmap = Share(px)
+        GC.Collect()
+        px(0)(4) = 9
+        Assert.Equal(Color.FromArgb(1, 2, 9).ToArgb, shared2.GetPixel(1, 0).ToArgb)
         Assert.Null(modImaging.ArrayToBitmapData(Nothing, New Size(10, 10), PixelFormat.Format24bppRgb))
 
         Assert.Equal(16, modImaging.GetScanline(New Size(5, 1), PixelFormat.Format24bppRgb))
@@ -310,6 +322,8 @@ Public Class ImagingTests
     Public Sub BitmapsAsBytesAndText()
         Dim src As Bitmap = Filled(3, 2, Color.FromArgb(250, 40, 120))
         src.SetPixel(0, 0, Color.FromArgb(5, 6, 7))
+        ' Blue 0 and green D8 make a lone UTF-16 surrogate of the pixel bytes.
+        src.SetPixel(1, 0, Color.FromArgb(0, &HD8, 0))
         Dim png As Byte() = modImaging.BitmapToArray(src, ImageFormat.Png)
         Assert.Equal(New Byte() {&H89, &H50, &H4E, &H47}, png.Take(4).ToArray)
         Dim back As Bitmap = modImaging.ArrayToBitmap(png)
@@ -318,7 +332,7 @@ Public Class ImagingTests
 
         Dim text As String = modImaging.BitmapToString(src)
         Dim fromText As Bitmap = modImaging.StringToBitmap(text)
-        For Each p As Point In {New Point(0, 0), New Point(2, 1)}
+        For Each p As Point In {New Point(0, 0), New Point(1, 0), New Point(2, 1)}
             Assert.Equal(src.GetPixel(p.X, p.Y).ToArgb, fromText.GetPixel(p.X, p.Y).ToArgb)
         Next
         Assert.Null(modImaging.BitmapToString(Nothing))

@@ -55,6 +55,7 @@ Public Module modImaging
 
         RtbTemp.Rtf = RtbBase.Rtf
 
+        Dim OwnDummy As Boolean = RtbDummy Is Nothing
         If RtbDummy Is Nothing Then
             RtbDummy = New RichTextBox
             RtbDummy.Size = RtbBase.Size
@@ -63,9 +64,8 @@ Public Module modImaging
         Dim OffsetFirstLineBreak As Integer = 0
 
         For I = 0 To RtbTemp.TextLength - 1
-            ' Substring(I) is the whole remainder of the text from I, so this matches only when
-            ' Chr(13) is the last character; I -= 1 re-tests the same index after the deletion.
-            If RtbTemp.Text.Substring(I) = Chr(13) Then
+            ' Mid gives "" past the shortened end; I -= 1 re-tests the same index after the deletion.
+            If Mid(RtbTemp.Text, I + 1, 1) = Chr(13) Then
                 RtbTemp.SelectionStart = I
                 RtbTemp.SelectionLength = 1
                 RtbTemp.SelectedText = String.Empty
@@ -73,6 +73,7 @@ Public Module modImaging
             End If
         Next
 
+        TypographicFormat.Dispose()
         TypographicFormat = StringFormat.GenericTypographic
         With TypographicFormat
             .Trimming = StringTrimming.None
@@ -214,6 +215,9 @@ Public Module modImaging
                 RtbTemp.Rtf = RtbDummy.Rtf
             End While
         End Using
+        RtbTemp.Dispose()
+        SpacerPosBrush.Dispose()
+        If OwnDummy Then RtbDummy.Dispose()
     End Sub
     Public Function RoundRect(ByVal r As RectangleF, ByVal r1 As Single) As GraphicsPath
         Return RoundRect(r, r1, r1, r1, r1)
@@ -485,9 +489,9 @@ Public Module modImaging
                                     OpacityG = B
                                     OpacityB = G
                                 Case 4
-                                    OpacityR = G
-                                    OpacityG = R
-                                    OpacityB = B
+                                    OpacityR = B
+                                    OpacityG = G
+                                    OpacityB = R
                             End Select
 
                         Case 2 'Schatten
@@ -807,6 +811,7 @@ Public Module modImaging
             Using gBm2 = Graphics.FromImage(bm2)
                 gBm2.DrawImage(bm, New Point(0, 0))
             End Using
+            bm.Dispose()
             bm = bm2
         End If
 
@@ -868,8 +873,10 @@ Public Module modImaging
 
     End Sub
     ''' <summary>
-    ''' Converts bm to 24bppRgb and describes the resulting pixel array. On any exception a message
-    ''' box is shown and a default structure with all fields 0 is returned.
+    ''' Converts bm to 24bppRgb and describes the resulting pixel array, copied to unmanaged memory
+    ''' at ImageMemoryIntPtr that the caller frees with Marshal.FreeHGlobal once no bitmap uses it.
+    ''' On any exception a message box is shown and a default structure with all fields 0 is
+    ''' returned.
     ''' </summary>
     Public Function Bitmap_To_ImageDataInfoStructure(ByVal bm As Bitmap) As ImageDataInfoStructure
         Try
@@ -888,7 +895,8 @@ Public Module modImaging
             End If
             Dim ImgArray() As Byte = BitmapDataToArray(bm, bm.PixelFormat)
             ImgData.ErrorNumberOfFunction = 3
-            ImgData.ImageMemoryIntPtr = Runtime.InteropServices.Marshal.UnsafeAddrOfPinnedArrayElement(ImgArray, 0)
+            ImgData.ImageMemoryIntPtr = Runtime.InteropServices.Marshal.AllocHGlobal(ImgArray.Length)
+            Runtime.InteropServices.Marshal.Copy(ImgArray, 0, ImgData.ImageMemoryIntPtr, ImgArray.Length)
             ImgData.ErrorNumberOfFunction = 4
             If Not ImgArray Is Nothing Then
                 ImgData.ImageDataByteLenght = ImgArray.Length
@@ -946,9 +954,8 @@ Public Module modImaging
             R = New Rectangle(0, 0, bmSrc2.Width, bmSrc2.Height)
             IA.SetColorMatrix(CMatrix)
 
-            ' The destination rectangle has bmSrc2's size and the source rectangle bmSrc1's; only
-            ' with equal sizes is this a 1:1 copy.
-            Gr.DrawImage(bmSrc2, R, 0, 0, bmSrc1.Width, bmSrc1.Height, GraphicsUnit.Pixel, IA)
+            ' Both rectangles have bmSrc2's size, so it is copied 1:1 onto bmSrc1's top left.
+            Gr.DrawImage(bmSrc2, R, 0, 0, bmSrc2.Width, bmSrc2.Height, GraphicsUnit.Pixel, IA)
         End Using
 
         IA.Dispose()
@@ -1112,6 +1119,7 @@ Public Module modImaging
     Public Sub CaptureScreen(ByVal handle As System.IntPtr, ByVal filename As String, ByVal format As System.Drawing.Imaging.ImageFormat)
         Dim img As System.Drawing.Image = CaptureScreen(handle)
         img.Save(filename, format)
+        img.Dispose()
     End Sub
     ''' <summary>
     ''' Copies a window, non-client area included, from its window DC into a new Bitmap sized by
@@ -1224,11 +1232,13 @@ Public Module modImaging
 
         Try
             ms = New IO.FileStream(FileName, IO.FileMode.Open, IO.FileAccess.Read)
+            Dim msMem As New IO.MemoryStream
+            ms.CopyTo(msMem)
 
-            bmImgLoaded = New Bitmap(ms)
+            bmImgLoaded = New Bitmap(msMem)
             ' GDI+ needs the stream a Bitmap was created from to stay open for the bitmap's
-            ' lifetime; drawing into a new bitmap detaches the result from the stream closed in
-            ' Finally.
+            ' lifetime: it is the file's copy in memory, which is never closed, so the file can be
+            ' closed in Finally. Drawing into a new bitmap detaches the result from it.
             If WithDrawingMethode Then
 
                 Dim PF As PixelFormat = PixelFormat.Format32bppArgb
@@ -1279,6 +1289,8 @@ Public Module modImaging
 
         L = New LinearGradientBrush(R, Color.FromArgb(Col1), Color.FromArgb(Col2), LinearGradientMode.Vertical)
         gAni.FillRectangle(L, R)
+        L.Dispose()
+        gAni.Dispose()
 
 
         Return bmAni
@@ -1437,7 +1449,7 @@ Public Module modImaging
         DstStride = Stride
 
         If Not bm Is Nothing Then
-            bm = Nothing
+            bm.Dispose()
         End If
 
         Return bmDstArray
@@ -1468,9 +1480,17 @@ Public Module modImaging
         Dim gch As System.Runtime.InteropServices.GCHandle = System.Runtime.InteropServices.GCHandle.Alloc(ArrSrc, System.Runtime.InteropServices.GCHandleType.Pinned)
         Dim pixel0 As IntPtr = gch.AddrOfPinnedObject()
         Dim Ret As New Bitmap(ImageSize.Width, ImageSize.Height, Stride, SourceArrayPixelFormat, pixel0)
-        gch.Free()
+        PinnedArrays.Add(Ret, New PinnedArray With {.Handle = gch})
         Return Ret
     End Function
+    ' Keeps each shared array pinned for as long as its bitmap lives.
+    Private ReadOnly PinnedArrays As New Runtime.CompilerServices.ConditionalWeakTable(Of Bitmap, PinnedArray)
+    Private Class PinnedArray
+        Public Handle As System.Runtime.InteropServices.GCHandle
+        Protected Overrides Sub Finalize()
+            Handle.Free()
+        End Sub
+    End Class
     ''' <summary>
     ''' Inverse of BitmapToString. Nothing, text starting with "ERROR" or any failure gives Nothing.
     ''' </summary>
@@ -1483,13 +1503,13 @@ Public Module modImaging
             Try
                 ' If decoding fails, value stays as given and its own UTF-16 bytes are tried as
                 ' image data.
-                value = CMon.TB.String.modString.FromBase64String(value, System.Text.Encoding.Unicode)
+                bmByteArray = Convert.FromBase64String(value)
 
             Catch ex As Exception
 
             End Try
 
-            If Not value Is Nothing Then bmByteArray = System.Text.Encoding.Unicode.GetBytes(value.ToCharArray)
+            If bmByteArray Is Nothing Then bmByteArray = System.Text.Encoding.Unicode.GetBytes(value.ToCharArray)
             If Not bmByteArray Is Nothing AndAlso bmByteArray.Length > 0 Then bmReturn = ArrayToBitmap(bmByteArray)
         Catch ex As Exception
 
@@ -1497,8 +1517,7 @@ Public Module modImaging
         Return bmReturn
     End Function
     ''' <summary>
-    ''' Encodes the bitmap as BMP file bytes, reads them as UTF-16 text and passes that to
-    ''' ToBase64String with Unicode encoding. Returns Nothing on failure.
+    ''' Encodes the bitmap as BMP file bytes, as Base64. Returns Nothing on failure.
     ''' </summary>
     Public Function BitmapToString(ByVal bm As Bitmap) As String
         If bm Is Nothing Then Return Nothing
@@ -1506,8 +1525,7 @@ Public Module modImaging
         Dim ReturnValue As String = Nothing
         Try
             bmByteArray = BitmapToArray(bm, ImageFormat.Bmp)
-            ReturnValue = System.Text.Encoding.Unicode.GetString(bmByteArray)
-            ReturnValue = CMon.TB.String.modString.ToBase64String(ReturnValue, System.Text.Encoding.Unicode)
+            ReturnValue = Convert.ToBase64String(bmByteArray)
         Catch ex As Exception
 
         End Try

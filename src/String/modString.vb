@@ -13,17 +13,5 @@ Public Module modString
         Next
         Return Rtrn.ToString
     End Function
-    ''' <summary>
-    ''' The text's bytes in the given encoding, as Base64.
-    ''' </summary>
-    Public Function ToBase64String(ByVal value As String, ByVal Encoding As System.Text.Encoding) As String
-        Return Convert.ToBase64String(Encoding.GetBytes(value))
-    End Function
-    ''' <summary>
-    ''' Inverse of ToBase64String; malformed Base64 throws FormatException.
-    ''' </summary>
-    Public Function FromBase64String(ByVal value As String, ByVal Encoding As System.Text.Encoding) As String
-        Return Encoding.GetString(Convert.FromBase64String(value))
-    End Function
 End Module
 End Namespace
