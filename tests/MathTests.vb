@@ -192,7 +192,7 @@ Public Class MathTests
         Assert.Equal("1023B", modMath.BytesToKbMbGb(1023UL))
         Assert.Equal("1GB", modMath.BytesToKbMbGb(1L << 30))
         Assert.Throws(Of OverflowException)(Function() modMath.BytesToKbMbGb(-1L))
-        Assert.Equal(N("2.0MHz"), modMath.HzToKhzMhz(2500000))
+        Assert.Equal(N("2.5MHz"), modMath.HzToKhzMhz(2500000))
         Assert.Equal(2500000.0F, modMath.kHzMhzToHz("2.5MHz"))
         Assert.Equal(2.5F, modMath.kHzMhzToHz("2.5 MHz"))
         Assert.Equal(1500.0F, modMath.kHzMhzToHz("1,5kHz"))
@@ -206,8 +206,8 @@ Public Class MathTests
 
     <Fact>
     Public Sub HzToKhzMhz_RoundsOnlyWhenAllowed()
-        ' With rounding each step floors: 2,500,000 Hz -> 2500 kHz -> 2 MHz.
-        Assert.Equal(N("2.00MHz"), modMath.HzToKhzMhz(2500000, 2, True))
+        ' With rounding the last unit's fraction is rounded to the digits: 2,500,000 Hz -> 2.50 MHz.
+        Assert.Equal(N("2.50MHz"), modMath.HzToKhzMhz(2500000, 2, True))
         ' Without rounding the division by 1000 would leave a fraction, so it stays in kHz.
         Assert.Equal(N("2500.00kHz"), modMath.HzToKhzMhz(2500000, 2, False))
         Assert.Equal("3MHz", modMath.HzToKhzMhz(3000000, False))

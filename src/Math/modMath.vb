@@ -685,11 +685,11 @@ Public Module modMath
         Dim B As Int32 = 0
         Dim Val As Single = Hertz
         Dim Val1k As Int32 = 1000
-        ' Each step floors, so with rounding the fractions are dropped: 2,500,000 Hz becomes 2500
-        ' and then 2, shown in MHz. Without rounding the loop stops once the next division would
+        ' With rounding the fraction is kept and rounded to Digits: 2,500,000 Hz becomes 2500 and
+        ' then 2.5, shown in MHz. Without rounding the loop stops once the next division would
         ' leave a fraction, so the same value stays at 2500 kHz. Negative values never leave Hz.
         Do Until Val < Val1k OrElse (Not AllowRound AndAlso GetDecimals(Val / Val1k) > 0)
-            Val = CSng(System.Math.Floor(Val / Val1k))
+            Val = Val / Val1k
             B = B + 1
         Loop
         Try
@@ -709,15 +709,14 @@ Public Module modMath
     Public Function GetDecimals(ByVal V As Single) As Single
         If Single.IsInfinity(V) Then V = 0
         If Single.IsNaN(V) Then V = 0
-        ' Fix truncates toward zero, so −2.75 gives −0.75. Values outside the Int32 range throw
-        ' OverflowException from CInt.
-        Dim GV As Int32 = CInt(Fix(V))
+        ' Fix truncates toward zero, so −2.75 gives −0.75.
+        Dim GV As Single = Fix(V)
         Return V - GV
     End Function
     Public Function GetDecimals(ByVal V As Double) As Double
         If Double.IsInfinity(V) Then V = 0
         If Double.IsNaN(V) Then V = 0
-        Dim GV As Int32 = CInt(Fix(V))
+        Dim GV As Double = Fix(V)
         Return V - GV
     End Function
     Public Function kHzMhzToHz(ByVal ValueString As String) As Single
