@@ -345,7 +345,7 @@ Namespace Controls
             If DstObj Is Nothing AndAlso (GetType(IList).IsAssignableFrom(DestinationType) OrElse GetType(IDictionary).IsAssignableFrom(DestinationType)) AndAlso DestinationType.GetConstructor(Type.EmptyTypes) IsNot Nothing Then DstObj = Activator.CreateInstance(DestinationType)
             If DstObj Is Nothing AndAlso (DestinationType Is GetType(Drawing.Pen) OrElse DestinationType Is GetType(Drawing.SolidBrush)) Then DstObj = Activator.CreateInstance(DestinationType, Drawing.Color.Empty)
             If DstObj Is Nothing Then DstObj = New Object
-            Dim ign_case As Boolean = True
+            Dim RemoveLetters As Boolean = True
 
             Dim Name As String = DestinationType.Name
             If DestinationType.IsGenericType AndAlso DestinationType.GetGenericTypeDefinition = GetType(Nullable(Of )) Then Name = DestinationType.GetGenericArguments(0).Name
@@ -369,41 +369,41 @@ Namespace Controls
                     DstObj = CDbl(myTrim(CDbl(myVal(Src, False)), Double.MinValue, Double.MaxValue))
                 Case GetType(Point).Name
                     If Src.Contains(";") Then
-                        DstObj = New Point(myVal(Src.Split(";")(0), ign_case), myVal(Src.Split(";")(1), ign_case))
+                        DstObj = New Point(myVal(Src.Split(";")(0), RemoveLetters), myVal(Src.Split(";")(1), RemoveLetters))
                     End If
 
                 Case GetType(PointF).Name
                     If Src.Split(";").Length >= 2 Then
-                        DstObj = New PointF(myVal(Src.Split(";")(0), ign_case), myVal(Src.Split(";")(1), ign_case))
+                        DstObj = New PointF(myVal(Src.Split(";")(0), RemoveLetters), myVal(Src.Split(";")(1), RemoveLetters))
                     ElseIf Src.Split(",").Length >= 2 Then
-                        DstObj = New PointF(myVal(Src.Split(",")(0), ign_case), myVal(Src.Split(",")(1), ign_case))
+                        DstObj = New PointF(myVal(Src.Split(",")(0), RemoveLetters), myVal(Src.Split(",")(1), RemoveLetters))
                     End If
 
                 Case GetType(Rectangle).Name
                     If Src.Split(";").Length >= 4 Then
-                        DstObj = New Rectangle(myVal(Src.Split(";")(0), ign_case), myVal(Src.Split(";")(1), ign_case), myVal(Src.Split(";")(2), ign_case), myVal(Src.Split(";")(3), ign_case))
+                        DstObj = New Rectangle(myVal(Src.Split(";")(0), RemoveLetters), myVal(Src.Split(";")(1), RemoveLetters), myVal(Src.Split(";")(2), RemoveLetters), myVal(Src.Split(";")(3), RemoveLetters))
                     ElseIf Src.Split(",").Length >= 4 Then
-                        DstObj = New Rectangle(myVal(Src.Split(",")(0), ign_case), myVal(Src.Split(",")(1), ign_case), myVal(Src.Split(",")(2), ign_case), myVal(Src.Split(",")(3), ign_case))
+                        DstObj = New Rectangle(myVal(Src.Split(",")(0), RemoveLetters), myVal(Src.Split(",")(1), RemoveLetters), myVal(Src.Split(",")(2), RemoveLetters), myVal(Src.Split(",")(3), RemoveLetters))
                     End If
 
                 Case GetType(RectangleF).Name
                     If Src.Split(";").Length >= 4 Then
-                        DstObj = New RectangleF(myVal(Src.Split(";")(0), ign_case), myVal(Src.Split(";")(1), ign_case), myVal(Src.Split(";")(2), ign_case), myVal(Src.Split(";")(3), ign_case))
+                        DstObj = New RectangleF(myVal(Src.Split(";")(0), RemoveLetters), myVal(Src.Split(";")(1), RemoveLetters), myVal(Src.Split(";")(2), RemoveLetters), myVal(Src.Split(";")(3), RemoveLetters))
                     ElseIf Src.Split(",").Length >= 4 Then
-                        DstObj = New RectangleF(myVal(Src.Split(",")(0), ign_case), myVal(Src.Split(",")(1), ign_case), myVal(Src.Split(",")(2), ign_case), myVal(Src.Split(",")(3), ign_case))
+                        DstObj = New RectangleF(myVal(Src.Split(",")(0), RemoveLetters), myVal(Src.Split(",")(1), RemoveLetters), myVal(Src.Split(",")(2), RemoveLetters), myVal(Src.Split(",")(3), RemoveLetters))
                     End If
                 Case GetType(Size).Name
                     If Src.Split(";").Length >= 2 Then
-                        DstObj = New Size(myVal(Src.Split(";")(0), ign_case), myVal(Src.Split(";")(1), ign_case))
+                        DstObj = New Size(myVal(Src.Split(";")(0), RemoveLetters), myVal(Src.Split(";")(1), RemoveLetters))
                     ElseIf Src.Split(",").Length >= 2 Then
-                        DstObj = New Size(myVal(Src.Split(",")(0), ign_case), myVal(Src.Split(",")(1), ign_case))
+                        DstObj = New Size(myVal(Src.Split(",")(0), RemoveLetters), myVal(Src.Split(",")(1), RemoveLetters))
                     End If
 
                 Case GetType(SizeF).Name
                     If Src.Split(";").Length >= 2 Then
-                        DstObj = New SizeF(myVal(Src.Split(";")(0), ign_case), myVal(Src.Split(";")(1), ign_case))
+                        DstObj = New SizeF(myVal(Src.Split(";")(0), RemoveLetters), myVal(Src.Split(";")(1), RemoveLetters))
                     ElseIf Src.Split(",").Length >= 2 Then
-                        DstObj = New SizeF(myVal(Src.Split(",")(0), ign_case), myVal(Src.Split(",")(1), ign_case))
+                        DstObj = New SizeF(myVal(Src.Split(",")(0), RemoveLetters), myVal(Src.Split(",")(1), RemoveLetters))
                     End If
 
                 Case GetType(IntPtr).Name

@@ -147,11 +147,11 @@ Friend Module modControls
     Private Function StringToType(ByVal Src As String, ByRef DstObj As Object, ByVal DestinationType As Type) As Object
         ' A Nothing source returns Nothing and leaves DstObj unchanged.
         If Src Is Nothing Then Return Nothing
-        Dim lrnd As Boolean
+        Dim RemoveLetters As Boolean
         If DstObj Is Nothing AndAlso (GetType(IList).IsAssignableFrom(DestinationType) OrElse GetType(IDictionary).IsAssignableFrom(DestinationType)) AndAlso DestinationType.GetConstructor(Type.EmptyTypes) IsNot Nothing Then DstObj = Activator.CreateInstance(DestinationType)
         If DstObj Is Nothing AndAlso (DestinationType Is GetType(Drawing.Pen) OrElse DestinationType Is GetType(Drawing.SolidBrush)) Then DstObj = Activator.CreateInstance(DestinationType, Drawing.Color.Empty)
         If DstObj Is Nothing Then DstObj = New Object
-        lrnd = True
+        RemoveLetters = True
         Dim tn As String = DestinationType.Name
         ' A Nullable destination is parsed as its underlying type.
         If DestinationType.IsGenericType AndAlso DestinationType.GetGenericTypeDefinition = GetType(Nullable(Of )) Then tn = DestinationType.GetGenericArguments(0).Name
@@ -170,52 +170,52 @@ Friend Module modControls
                 If TypeOf DstObj Is Point Then
                     ' Only ";" is accepted here. Without it the destination keeps its previous
                     ' value.
-                    If Src.Contains(";") Then DstObj = New Point(CMon.TB.Math.modMath.myVal(Src.Split(";"c)(0), lrnd), CMon.TB.Math.modMath.myVal(Src.Split(";"c)(1), lrnd))
+                    If Src.Contains(";") Then DstObj = New Point(CMon.TB.Math.modMath.myVal(Src.Split(";"c)(0), RemoveLetters), CMon.TB.Math.modMath.myVal(Src.Split(";"c)(1), RemoveLetters))
                 Else
-                    If Src.Contains(";") Then DstObj = New Drawing.Point(CMon.TB.Math.modMath.myVal(Src.Split(";"c)(0), lrnd), CMon.TB.Math.modMath.myVal(Src.Split(";"c)(1), lrnd))
+                    If Src.Contains(";") Then DstObj = New Drawing.Point(CMon.TB.Math.modMath.myVal(Src.Split(";"c)(0), RemoveLetters), CMon.TB.Math.modMath.myVal(Src.Split(";"c)(1), RemoveLetters))
                 End If
             Case GetType(Drawing.PointF).Name
                 ' ";" is tried first, then ",". If neither splits into enough parts, the
                 ' destination keeps its previous value.
                 If Src.Split(";"c).Length >= 2 Then
-                    DstObj = New Drawing.PointF(CMon.TB.Math.modMath.myVal(Src.Split(";"c)(0), lrnd), CMon.TB.Math.modMath.myVal(Src.Split(";"c)(1), lrnd))
+                    DstObj = New Drawing.PointF(CMon.TB.Math.modMath.myVal(Src.Split(";"c)(0), RemoveLetters), CMon.TB.Math.modMath.myVal(Src.Split(";"c)(1), RemoveLetters))
                 ElseIf Src.Split(","c).Length >= 2 Then
-                    DstObj = New Drawing.PointF(CMon.TB.Math.modMath.myVal(Src.Split(","c)(0), lrnd), CMon.TB.Math.modMath.myVal(Src.Split(","c)(1), lrnd))
+                    DstObj = New Drawing.PointF(CMon.TB.Math.modMath.myVal(Src.Split(","c)(0), RemoveLetters), CMon.TB.Math.modMath.myVal(Src.Split(","c)(1), RemoveLetters))
                 End If
             Case GetType(Drawing.Rectangle).Name
                 ' Four or more parts are accepted, so the trailing ";" from TypeToString is
                 ' tolerated.
                 If Src.Split(";"c).Length >= 4 Then
-                    DstObj = New Drawing.Rectangle(CMon.TB.Math.modMath.myVal(Src.Split(";"c)(0), lrnd), CMon.TB.Math.modMath.myVal(Src.Split(";"c)(1), lrnd), CMon.TB.Math.modMath.myVal(Src.Split(";"c)(2), lrnd), CMon.TB.Math.modMath.myVal(Src.Split(";"c)(3), lrnd))
+                    DstObj = New Drawing.Rectangle(CMon.TB.Math.modMath.myVal(Src.Split(";"c)(0), RemoveLetters), CMon.TB.Math.modMath.myVal(Src.Split(";"c)(1), RemoveLetters), CMon.TB.Math.modMath.myVal(Src.Split(";"c)(2), RemoveLetters), CMon.TB.Math.modMath.myVal(Src.Split(";"c)(3), RemoveLetters))
                 ElseIf Src.Split(","c).Length >= 4 Then
-                    DstObj = New Drawing.Rectangle(CMon.TB.Math.modMath.myVal(Src.Split(","c)(0), lrnd), CMon.TB.Math.modMath.myVal(Src.Split(","c)(1), lrnd), CMon.TB.Math.modMath.myVal(Src.Split(","c)(2), lrnd), CMon.TB.Math.modMath.myVal(Src.Split(","c)(3), lrnd))
+                    DstObj = New Drawing.Rectangle(CMon.TB.Math.modMath.myVal(Src.Split(","c)(0), RemoveLetters), CMon.TB.Math.modMath.myVal(Src.Split(","c)(1), RemoveLetters), CMon.TB.Math.modMath.myVal(Src.Split(","c)(2), RemoveLetters), CMon.TB.Math.modMath.myVal(Src.Split(","c)(3), RemoveLetters))
                 End If
             Case GetType(Drawing.RectangleF).Name
                 If Src.Split(";"c).Length >= 4 Then
-                    DstObj = New Drawing.RectangleF(CMon.TB.Math.modMath.myVal(Src.Split(";"c)(0), lrnd), CMon.TB.Math.modMath.myVal(Src.Split(";"c)(1), lrnd), CMon.TB.Math.modMath.myVal(Src.Split(";"c)(2), lrnd), CMon.TB.Math.modMath.myVal(Src.Split(";"c)(3), lrnd))
+                    DstObj = New Drawing.RectangleF(CMon.TB.Math.modMath.myVal(Src.Split(";"c)(0), RemoveLetters), CMon.TB.Math.modMath.myVal(Src.Split(";"c)(1), RemoveLetters), CMon.TB.Math.modMath.myVal(Src.Split(";"c)(2), RemoveLetters), CMon.TB.Math.modMath.myVal(Src.Split(";"c)(3), RemoveLetters))
                 ElseIf Src.Split(","c).Length >= 4 Then
-                    DstObj = New Drawing.RectangleF(CMon.TB.Math.modMath.myVal(Src.Split(","c)(0), lrnd), CMon.TB.Math.modMath.myVal(Src.Split(","c)(1), lrnd), CMon.TB.Math.modMath.myVal(Src.Split(","c)(2), lrnd), CMon.TB.Math.modMath.myVal(Src.Split(","c)(3), lrnd))
+                    DstObj = New Drawing.RectangleF(CMon.TB.Math.modMath.myVal(Src.Split(","c)(0), RemoveLetters), CMon.TB.Math.modMath.myVal(Src.Split(","c)(1), RemoveLetters), CMon.TB.Math.modMath.myVal(Src.Split(","c)(2), RemoveLetters), CMon.TB.Math.modMath.myVal(Src.Split(","c)(3), RemoveLetters))
                 End If
             Case GetType(Drawing.Size).Name
                 If TypeOf DstObj Is Size Then
                     If Src.Split(";"c).Length >= 2 Then
-                        DstObj = New Size(CMon.TB.Math.modMath.myVal(Src.Split(";"c)(0), lrnd), CMon.TB.Math.modMath.myVal(Src.Split(";"c)(1), lrnd))
+                        DstObj = New Size(CMon.TB.Math.modMath.myVal(Src.Split(";"c)(0), RemoveLetters), CMon.TB.Math.modMath.myVal(Src.Split(";"c)(1), RemoveLetters))
                     ElseIf Src.Split(","c).Length >= 2 Then
-                        DstObj = New Size(CMon.TB.Math.modMath.myVal(Src.Split(","c)(0), lrnd), CMon.TB.Math.modMath.myVal(Src.Split(","c)(1), lrnd))
+                        DstObj = New Size(CMon.TB.Math.modMath.myVal(Src.Split(","c)(0), RemoveLetters), CMon.TB.Math.modMath.myVal(Src.Split(","c)(1), RemoveLetters))
                     End If
                 Else
                     If Src.Split(";"c).Length >= 2 Then
-                        DstObj = New Drawing.Size(CMon.TB.Math.modMath.myVal(Src.Split(";"c)(0), lrnd), CMon.TB.Math.modMath.myVal(Src.Split(";"c)(1), lrnd))
+                        DstObj = New Drawing.Size(CMon.TB.Math.modMath.myVal(Src.Split(";"c)(0), RemoveLetters), CMon.TB.Math.modMath.myVal(Src.Split(";"c)(1), RemoveLetters))
                     ElseIf Src.Split(","c).Length >= 2 Then
-                        DstObj = New Drawing.Size(CMon.TB.Math.modMath.myVal(Src.Split(","c)(0), lrnd), CMon.TB.Math.modMath.myVal(Src.Split(","c)(1), lrnd))
+                        DstObj = New Drawing.Size(CMon.TB.Math.modMath.myVal(Src.Split(","c)(0), RemoveLetters), CMon.TB.Math.modMath.myVal(Src.Split(","c)(1), RemoveLetters))
                     End If
                 End If
 
             Case GetType(Drawing.SizeF).Name
                 If Src.Split(";"c).Length >= 2 Then
-                    DstObj = New Drawing.SizeF(CMon.TB.Math.modMath.myVal(Src.Split(";"c)(0), lrnd), CMon.TB.Math.modMath.myVal(Src.Split(";"c)(1), lrnd))
+                    DstObj = New Drawing.SizeF(CMon.TB.Math.modMath.myVal(Src.Split(";"c)(0), RemoveLetters), CMon.TB.Math.modMath.myVal(Src.Split(";"c)(1), RemoveLetters))
                 ElseIf Src.Split(","c).Length >= 2 Then
-                    DstObj = New Drawing.SizeF(CMon.TB.Math.modMath.myVal(Src.Split(","c)(0), lrnd), CMon.TB.Math.modMath.myVal(Src.Split(","c)(1), lrnd))
+                    DstObj = New Drawing.SizeF(CMon.TB.Math.modMath.myVal(Src.Split(","c)(0), RemoveLetters), CMon.TB.Math.modMath.myVal(Src.Split(","c)(1), RemoveLetters))
                 End If
             Case GetType(IntPtr).Name : DstObj = New IntPtr(CInt(CMon.TB.Math.modMath.myVal(Src, False) Mod Integer.MaxValue))
             ' Three forms are accepted: "A;R;G;B", "A,R,G,B", or the single signed ARGB integer
