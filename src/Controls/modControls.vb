@@ -52,10 +52,10 @@ Namespace Controls
             Dim selColor As Color
             Dim Alignment As HorizontalAlignment
             Dim NextLine As Boolean
-            Dim iLugar As Integer
+            Dim iBreakPos As Integer
             Dim AlignmentOffset, OldPos As PointF
-            Dim No_Writing As Boolean = False
-            Dim sngMargin As Integer = 2
+            Dim Writing As Boolean = False
+            Dim iMargin As Integer = 2
 
             Dim tb As New RichTextBox
             Dim NewLine As String = vbLf
@@ -96,13 +96,13 @@ Namespace Controls
 
                     aLines.Clear()
                     aLines.AddRange(tb.Text.Split(NewLine))
-                    If No_Writing Then
+                    If Writing Then
                         LineCountAfter = aLines.Count
                     Else
                         LineCountBefore = aLines.Count
                     End If
 
-                    xCur = sngMargin
+                    xCur = iMargin
                     yCur = 2
                     sIndex = 0
 
@@ -126,37 +126,37 @@ Namespace Controls
                                 Dim iTextLinesFilled, iTextChars As Integer
 
 
-                                Dim SizeF As PointF = g.MeasureString(sText, sFont, bm.Size, sf, iTextChars, iTextLinesFilled).ToPointF
-                                sz = New SizeF(SizeF.X, SizeF.Y)
+                                Dim MeasurePoint As PointF = g.MeasureString(sText, sFont, bm.Size, sf, iTextChars, iTextLinesFilled).ToPointF
+                                sz = New SizeF(MeasurePoint.X, MeasurePoint.Y)
 
-                                If No_Writing Then
+                                If Writing Then
                                     If sText = " " Then sText = sText & Chr(8)
 
                                 End If
 
-                                If Not NextLine And No_Writing Then g.DrawString(sText, sFont, sBrush, AlignmentOffset.X + xCur, AlignmentOffset.Y + yCur, sf)
+                                If Not NextLine And Writing Then g.DrawString(sText, sFont, sBrush, AlignmentOffset.X + xCur, AlignmentOffset.Y + yCur, sf)
 
                                 xCur += sz.Width
 
-                                If NextLine And Not No_Writing Then
+                                If NextLine And Not Writing Then
                                     OldX += sz.Width
-                                    If OldX > bm.Width - 1 - sngMargin Then
+                                    If OldX > bm.Width - 1 - iMargin Then
                                         RtbDummy.SelectionStart = sIndex + iStart
-                                        Dim iLugar2 As Integer = RtbDummy.Text.LastIndexOf(" "c, RtbDummy.SelectionStart - 1)
-                                        Dim iLugar3 As Integer = RtbDummy.Text.LastIndexOf(Chr(8), RtbDummy.SelectionStart - 1)
-                                        Dim iLugar4 As Integer = RtbDummy.Text.LastIndexOf(ControlChars.Cr, RtbDummy.SelectionStart - 1)
-                                        iLugar = System.Math.Max(iLugar2, System.Math.Max(iLugar3, iLugar4))
-                                        If iLugar > -1 Then
-                                            RtbDummy.SelectionStart = iLugar + 1
+                                        Dim iSpacePos As Integer = RtbDummy.Text.LastIndexOf(" "c, RtbDummy.SelectionStart - 1)
+                                        Dim iSpacerPos As Integer = RtbDummy.Text.LastIndexOf(Chr(8), RtbDummy.SelectionStart - 1)
+                                        Dim iReturnPos As Integer = RtbDummy.Text.LastIndexOf(ControlChars.Cr, RtbDummy.SelectionStart - 1)
+                                        iBreakPos = System.Math.Max(iSpacePos, System.Math.Max(iSpacerPos, iReturnPos))
+                                        If iBreakPos > -1 Then
+                                            RtbDummy.SelectionStart = iBreakPos + 1
                                         Else
-                                            iLugar = 0
+                                            iBreakPos = 0
                                         End If
 
                                         RtbDummy.SelectedText = NewLine
 
                                         iStart += NewLine.Length
 
-                                        OldX = sngMargin + 1
+                                        OldX = iMargin + 1
 
                                     End If
                                 End If
@@ -190,11 +190,11 @@ Namespace Controls
                         sIndex += 1
                         sIndex -= 1
                         sngH = sz.Height
-                        xCur = sngMargin
+                        xCur = iMargin
                         yCur += sngH
                     Next l
-                    If Not No_Writing Then
-                        No_Writing = True
+                    If Not Writing Then
+                        Writing = True
                         aLines.Clear()
                         tb.Rtf = RtbDummy.Rtf
 
