@@ -847,8 +847,7 @@ Public Module modImaging
     Public Sub SetAlphaValueToImage(ByRef bm32BppSrc As Bitmap, ByVal NewValue As Byte)
 
         Dim ArrayPosition As Integer
-        Dim Alpha As Byte
-        Dim IntAlpha As Integer
+        Dim PointerSize As Integer
 
         Dim bmData As BitmapData
         Dim X As Integer
@@ -860,13 +859,12 @@ Public Module modImaging
 
         bmData = bm.LockBits(New Rectangle(0, 0, bm.Width, bm.Height), ImageLockMode.ReadWrite, bm.PixelFormat)
 
-        IntAlpha = 4
+        PointerSize = 4
 
         For Y = 0 To bm.Height - 1
             For X = 0 To bm.Width - 1
-                ArrayPosition = Y * bmData.Stride + (X * IntAlpha)
-                Alpha = NewValue
-                Runtime.InteropServices.Marshal.WriteByte(bmData.Scan0, ArrayPosition + 3, Alpha)   'A
+                ArrayPosition = Y * bmData.Stride + (X * PointerSize)
+                Runtime.InteropServices.Marshal.WriteByte(bmData.Scan0, ArrayPosition + 3, NewValue)   'A
             Next
         Next
         bm.UnlockBits(bmData)
@@ -1349,11 +1347,11 @@ Public Module modImaging
     End Function
     Public Function CreateReScaledImage(ByVal SrcBm As Bitmap, ByVal Percent As Single, ByVal QualityMode As Boolean) As Bitmap
         If SrcBm Is Nothing Then Return Nothing
-        ' NewImageHeight holds the width-based value and is passed as the Size's width, so the
-        ' aspect ratio is kept. Example: 640×480 at 50 gives 320×240.
-        Dim NewImageHeight As Integer = CInt(SrcBm.Width / 100 * Percent)
-        Dim NewImageWidth As Integer = CInt(SrcBm.Height / 100 * Percent)
-        Return CreateReScaledImage(SrcBm, New Size(NewImageHeight, NewImageWidth), QualityMode)
+        ' Both sides are scaled by the same percentage, so the aspect ratio is kept. Example:
+        ' 640×480 at 50 gives 320×240.
+        Dim NewImageWidth As Integer = CInt(SrcBm.Width / 100 * Percent)
+        Dim NewImageHeight As Integer = CInt(SrcBm.Height / 100 * Percent)
+        Return CreateReScaledImage(SrcBm, New Size(NewImageWidth, NewImageHeight), QualityMode)
     End Function
     Public Function CreateReScaledImage(ByVal SrcBm As Bitmap, ByVal NewSize As Size) As Bitmap
         Return CreateReScaledImage(SrcBm, NewSize, False)
