@@ -62,10 +62,6 @@ Public Module MatrixReplacements
                 ImageLockMode.ReadWrite, PixelFormat.Format24bppRgb)
             Dim r, g, b, nPos As Integer
             Dim nBPP = BytesInPixelFormat(PixelFormat.Format24bppRgb)
-            Dim scanlines As Integer = bmData.Stride
-            Dim p_Scan0 As IntPtr = bmData.Scan0
-            Dim nOffset As Integer = scanlines - bm.Width * 3
-            Dim nWidth As Integer = bm.Width * 3
 
             For nY As Integer = 0 To bm.Height - 1
                 For nX As Integer = 0 To bm.Width - 1
@@ -97,11 +93,8 @@ Public Module MatrixReplacements
         Public Shared Function GrayScale(ByVal bm As Bitmap) As Boolean
             ' Uses the same in-place 24bpp BGR layout as Invert.
             Dim bmData As BitmapData = bm.LockBits(New Rectangle(0, 0, bm.Width, bm.Height), ImageLockMode.ReadWrite, PixelFormat.Format24bppRgb)
-            Dim scanlines As Integer = bmData.Stride
-            Dim p_Scan0 As IntPtr = bmData.Scan0
             Dim position As Integer
             Dim nBPP = BytesInPixelFormat(PixelFormat.Format24bppRgb)
-            Dim nOffset As Integer = scanlines - bm.Width * 3
             Dim red As Byte, green As Byte, blue As Byte
             For j As Integer = 0 To bm.Height - 1
                 For i As Integer = 0 To (bm.Width - 1)
@@ -135,10 +128,6 @@ Public Module MatrixReplacements
             Dim r, g, b, nPos As Integer
             Dim nBPP = BytesInPixelFormat(PixelFormat.Format24bppRgb)
             Dim bmData As BitmapData = bm.LockBits(New Rectangle(0, 0, bm.Width, bm.Height), ImageLockMode.ReadWrite, PixelFormat.Format24bppRgb)
-            Dim scanlines As Integer = bmData.Stride
-            Dim p_Scan0 As IntPtr = bmData.Scan0
-            Dim nOffset As Integer = scanlines - bm.Width * 3
-            Dim nWidth As Integer = bm.Width * 3
             For nY As Integer = 0 To bm.Height - 1
                 For nX As Integer = 0 To bm.Width - 1
                     nPos = nY * bmData.Stride + (nX * nBPP)
@@ -185,9 +174,6 @@ Public Module MatrixReplacements
             Dim contrastFactor = (100.0 + nContrast) / 100.0
             contrastFactor *= contrastFactor
             Dim bmData As BitmapData = bm.LockBits(New Rectangle(0, 0, bm.Width, bm.Height), ImageLockMode.ReadWrite, PixelFormat.Format24bppRgb)
-            Dim scanlines As Integer = bmData.Stride
-            Dim p_Scan0 As IntPtr = bmData.Scan0
-            Dim nOffset As Integer = scanlines - bm.Width * 3
             For nY As Integer = 0 To bm.Height - 1
                 For nX As Integer = 0 To bm.Width - 1
                     nPos = nY * bmData.Stride + (nX * nBPP)
@@ -273,15 +259,6 @@ Public Module MatrixReplacements
             Next
             bm.UnlockBits(bmData)
             Return True
-        End Function
-
-        ''' <summary>
-        ''' Assigns value to target and returns it, so an assignment can be used inside an
-        ''' expression.
-        ''' </summary>
-        Private Shared Function InlineAssignHelper(Of T)(ByRef target As T, value As T) As T
-            target = value
-            Return value
         End Function
 
  End Class
