@@ -194,9 +194,6 @@ Public Module modImaging
                         Pos_PT_F_FirstPos_X = Pos_PT_F.X
                     Loop
 
-                    CharCounter += 1 '13 addieren
-                    CharCounter -= 1
-
                     ' The line advance uses the height of the last character measured in the line,
                     ' replacing the maximum gathered above.
                     MaxPos_I_Y = CharBitmapSize.Height
@@ -594,11 +591,6 @@ Public Module modImaging
                                 OpacityG += ImgArray1(ArrayPosition + 1)
                                 OpacityB += ImgArray1(ArrayPosition + 2)
                             End If
-
-                            Dim CalcAlpha As Integer = CInt(Alpha * (1 - CalcFactor))
-                            Dim CalcR As Integer = CInt(R * (1 - CalcFactor))
-                            Dim CalcG As Integer = CInt(G * (1 - CalcFactor))
-                            Dim CalcB As Integer = CInt(B * (1 - CalcFactor))
 
                             If Value.Length < 5 OrElse Value(4) = 0 Then
                                 OpacityAlpha /= 5
@@ -1332,12 +1324,10 @@ Public Module modImaging
     ''' First encoder whose MimeType matches exactly, or Nothing.
     ''' </summary>
     Private Function GetEncoderInfo(ByVal MimeType As String) As ImageCodecInfo
-        Dim Encoder As ImageCodecInfo
         Dim Encoders() As ImageCodecInfo = ImageCodecInfo.GetImageEncoders
         For I As Integer = 0 To UBound(Encoders)
             If Encoders(I).MimeType = MimeType Then
-                Encoder = Encoders(I)
-                Return Encoder
+                Return Encoders(I)
             End If
         Next
         Return Nothing
@@ -1401,12 +1391,10 @@ Public Module modImaging
         Dim bmDstArray As Byte() = Nothing
         Dim BmSize As Size
         Dim ImageMemoryLenght As Integer
-        Dim BytesOfPixelsToHandle As Integer
         Dim bm As Bitmap = Nothing
 
         If bmSrc Is Nothing Then Return bmDstArray
         BmSize = bmSrc.Size
-        BytesOfPixelsToHandle = BytesInPixelFormat(NeededDestinationPixelFormat)
 
 
         If Not NeededDestinationPixelFormat = bmSrc.PixelFormat Then
@@ -1540,13 +1528,9 @@ Public Module modImaging
         With ImageSize
             ret = New Bitmap(.Width, .Height, SourceArrayPixelFormat)
 
-            Dim BytesOfPixelsToHandle As Integer
-            BytesOfPixelsToHandle = BytesInPixelFormat(SourceArrayPixelFormat)
-
             Dim bmData As BitmapData
             bmData = ret.LockBits(New Rectangle(0, 0, .Width, .Height), ImageLockMode.WriteOnly, SourceArrayPixelFormat)
 
-            Dim Stride As Integer = GetScanline(ImageSize, SourceArrayPixelFormat)
             Dim ImageMemoryLenght As Integer = .Height * bmData.Stride
 
             If ArrSrc.Length >= ImageMemoryLenght Then

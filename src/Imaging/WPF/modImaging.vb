@@ -220,7 +220,6 @@ Module modImaging
 		If bm IsNot Nothing Then
 			Dim CmRect As New Int32Rect(0, 0, bm.Width, bm.Height)
 			Dim bp As Integer = CMon.TB.Imaging.BytesInPixelFormat(bm)
-			Dim Arr As Integer = CMon.TB.Imaging.GetScanline(bm)
 			Dim StrideToReverse = 0
 			' Only 3 and 4 bytes per pixel produce a bitmap. Any other size leaves ws Nothing, and
 			' Nothing is returned.
@@ -324,7 +323,6 @@ Module modImaging
 			End Using
 			If DoClone Then bmSrc.Dispose()
 		Catch ase As Exception
-			ase = ase
 		End Try
 
 		BitmapToWpfBitmapSource = bms2
