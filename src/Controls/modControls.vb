@@ -187,8 +187,6 @@ Namespace Controls
                             End If
 
                         End While
-                        sIndex += 1
-                        sIndex -= 1
                         sngH = sz.Height
                         xCur = iMargin
                         yCur += sngH
@@ -234,8 +232,7 @@ Namespace Controls
                 Case GetType(Byte).Name
                     Result = CByte(Src).ToString("0")
                 Case GetType(Integer).Name
-                    Dim v As Integer = CInt(Src)
-                    Result = v.ToString("0")
+                    Result = CInt(Src).ToString("0")
                 Case GetType(Long).Name
                     Result = CLng(Src).ToString("0")
                 Case GetType(Single).Name
@@ -248,9 +245,7 @@ Namespace Controls
                     Result = String.Format("{0:0};{1:0}", p.X, p.Y)
                 Case GetType(PointF).Name
                     Dim p As PointF = CType(Src, PointF)
-                    Dim x As Single = p.X
-                    Dim y As Single = p.Y
-                    Result = TypeToString(x) & ";" & TypeToString(y)
+                    Result = TypeToString(p.X) & ";" & TypeToString(p.Y)
 
                 Case GetType(Rectangle).Name
                     Dim p As Rectangle = CType(Src, Rectangle)
@@ -274,8 +269,7 @@ Namespace Controls
                     Result = v.ToInt64.ToString("0")
                 Case GetType(Color).Name
                     Dim p As Color = CType(Src, Color)
-                    Dim v = p.ToArgb
-                    Result = v.ToString("0")
+                    Result = p.ToArgb.ToString("0")
                 Case GetType(Date).Name
                     Result = CDate(Src).Ticks.ToString("0")
                 Case GetType(TimeSpan).Name
@@ -352,9 +346,9 @@ Namespace Controls
 
             Select Case Name
                 Case GetType(String).Name
-                    DstObj = CStr(Src)
+                    DstObj = Src
                 Case GetType(Boolean).Name
-                    DstObj = CBool(BooleanConverter(Src))
+                    DstObj = BooleanConverter(Src)
                 Case GetType(Byte).Name
                     DstObj = Byte.Parse(CStr(System.Math.Floor(myVal(Src, False)) Mod 256))
                 Case GetType(Integer).Name
@@ -362,7 +356,7 @@ Namespace Controls
                 Case GetType(Long).Name
                     Dim v As Long = 0
                     Long.TryParse(Src, v)
-                    DstObj = CLng(v)
+                    DstObj = v
                 Case GetType(Single).Name
                     DstObj = CSng(myTrim(myVal(Src, False), Single.MinValue, Single.MaxValue))
                 Case GetType(Double).Name
@@ -451,7 +445,6 @@ Namespace Controls
 
                 Case Else
                     If TypeOf DstObj Is IList Then
-                        System.ComponentModel.TypeDescriptor.GetReflectionType(DstObj)
                         If TypeOf DstObj Is List(Of Integer) Then
                             Dim l As New List(Of Integer)
                             For Each i As String In Src.Split(New Char() {"|"c}, StringSplitOptions.RemoveEmptyEntries)
@@ -564,7 +557,6 @@ Namespace Controls
                         DstObj = l
 
                     ElseIf TypeOf DstObj Is Drawing.SolidBrush Then
-                        Dim l As New Drawing.SolidBrush(Drawing.Color.Empty)
                         Dim iValue As Integer
                         Dim b As New Drawing.SolidBrush(Drawing.Color.FromArgb(CInt(StringToType(Src, iValue))))
                         DstObj = b

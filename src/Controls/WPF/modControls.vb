@@ -278,7 +278,6 @@ Friend Module modControls
 
             Case Else
                 If TypeOf DstObj Is IList Then
-                    Dim t As Type = ComponentModel.TypeDescriptor.GetReflectionType(DstObj)
                     If TypeOf DstObj Is Generic.List(Of Integer) Then
                         Dim l As New Generic.List(Of Integer)
                         For Each tstr As String In Src.Split(New Char() {"|"c}, StringSplitOptions.RemoveEmptyEntries)
@@ -407,8 +406,7 @@ Friend Module modControls
                     DstObj = pn
                 ElseIf TypeOf DstObj Is Drawing.SolidBrush Then
                     Dim brVal As Integer
-                    Dim br As New Drawing.SolidBrush(Drawing.Color.Empty)
-                    br = New Drawing.SolidBrush(Drawing.Color.FromArgb(StringToType(Src, brVal)))
+                    Dim br As New Drawing.SolidBrush(Drawing.Color.FromArgb(StringToType(Src, brVal)))
                     DstObj = br
                 Else
                     ' An enum is parsed as its underlying number, and that number is returned, not
