@@ -103,7 +103,7 @@ Namespace Controls
                     End If
 
                     xCur = iMargin
-                    yCur = 2
+                    yCur = iMargin
                     sIndex = 0
 
                     For l As Integer = 0 To aLines.Count - 1
