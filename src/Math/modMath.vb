@@ -517,8 +517,7 @@ Public Module modMath
             'Convert
             If SourceString.ToLower.Contains("e") Then
                 Try
-                    Dim RtnVal1 As Double = Double.Parse(SourceString, Globalization.NumberStyles.Float)
-                    Return RtnVal1
+                    Return Double.Parse(SourceString, Globalization.NumberStyles.Float)
                 Catch ex As Exception
                     Return Convert.ToDouble(Convert.ToDecimal(SourceString))
                 End Try
