@@ -23,19 +23,19 @@ Module modImaging
 
 		' Size comes from the descendant bounds at 96 dpi, so 1 unit is 1 pixel; CInt rounds, e.g.
 		' 100.6 x 40.4 gives 101 x 40.
-		Dim rtb2 As RenderTargetBitmap = New RenderTargetBitmap(CInt(DesBounds.Width), CInt(DesBounds.Height), 96.0, 96.0, PixelFormats.Pbgra32)
+		Dim rtb As RenderTargetBitmap = New RenderTargetBitmap(CInt(DesBounds.Width), CInt(DesBounds.Height), 96.0, 96.0, PixelFormats.Pbgra32)
 		' This is the draw context of the RenderTargetBitmap
-		Dim dv2 As DrawingVisual = New DrawingVisual()
-		Using dc2 = dv2.RenderOpen()
+		Dim dv As DrawingVisual = New DrawingVisual()
+		Using dc = dv.RenderOpen()
 			Dim vb As New VisualBrush(control)
-			dc2.DrawRectangle(vb, Nothing, New Rect(New Point(), DesBounds.Size))
+			dc.DrawRectangle(vb, Nothing, New Rect(New Point(), DesBounds.Size))
 
-			ControlToImageSource = rtb2
+			ControlToImageSource = rtb
 
 		End Using  'Using dv
 		' Render runs after the Using block because the DrawingVisual's content is only committed
 		' once its DrawingContext is closed.
-		rtb2.Render(dv2)
+		rtb.Render(dv)
 	End Function
 
 	Public Function SaveJpg(ByVal BitmapSource As BitmapSource, fi As FileInfo, QualityPercent As Integer) As Boolean
@@ -247,12 +247,12 @@ Module modImaging
 				ws.Lock()
 
 				'See http://stackoverflow.com/questions/20364457/how-to-display-32bpp-bitmap-into-wpf-image-control-and-in-that-order
-				Dim Arr1 As Array = CMon.TB.Imaging.BitmapDataToArray(bm)
+				Dim Arr As Array = CMon.TB.Imaging.BitmapDataToArray(bm)
 
 				If StrideToReverse > 0 Then
-					Array.Reverse(Arr1)
+					Array.Reverse(Arr)
 				End If
-				If Arr1 IsNot Nothing Then ws.WritePixels(CmRect, Arr1, ws.BackBufferStride, 0)
+				If Arr IsNot Nothing Then ws.WritePixels(CmRect, Arr, ws.BackBufferStride, 0)
 
 				ws.Unlock()
 			End If
@@ -279,7 +279,7 @@ Module modImaging
 	''' <param name="bmSrc"></param>
 	''' <remarks>More here: http://stackoverflow.com/questions/22499407/how-to-display-a-bitmap-in-a-wpf-image</remarks>
 	Public Function BitmapToWpfBitmapSource(bmSrc As System.Drawing.Bitmap, DoClone As Boolean, Control As DependencyObject, Priority As DispatcherPriority) As BitmapSource
-		Dim bms2 As BitmapSource = Nothing
+		Dim bmsReturn As BitmapSource = Nothing
 		Try
 
 			If bmSrc Is Nothing Then
@@ -296,36 +296,36 @@ Module modImaging
 				If Control IsNot Nothing AndAlso Not Control.Dispatcher.CheckAccess Then
 					Dim Del As New CreateBitmapSourceFromBitmapDelegate(AddressOf CreateBitmapSourceFromBitmap)
 
-					Dim MS1 As MemoryStream = Nothing
+					Dim msCopy As MemoryStream = Nothing
 					' The stream is copied so the UI thread decodes its own copy. An empty input
-					' leaves MS1 Nothing, hence the check.
-					CopyStream(memoryStream, MS1)
-					If MS1 IsNot Nothing Then MS1.Seek(0, SeekOrigin.Begin)
+					' leaves msCopy Nothing, hence the check.
+					CopyStream(memoryStream, msCopy)
+					If msCopy IsNot Nothing Then msCopy.Seek(0, SeekOrigin.Begin)
 					Try
 						' Invoke blocks until the WriteableBitmap has been created on the thread
 						' that owns Control, so the result belongs to that dispatcher.
-						Dim Obj As Object = Control.Dispatcher.Invoke(Del, Priority, MS1)
-						MS1.Dispose()
-						MS1 = Nothing
+						Dim Obj As Object = Control.Dispatcher.Invoke(Del, Priority, msCopy)
+						msCopy.Dispose()
+						msCopy = Nothing
 						If TypeOf Obj Is BitmapSource Then
-							bms2 = DirectCast(Obj, BitmapSource)
+							bmsReturn = DirectCast(Obj, BitmapSource)
 						End If
 					Catch ex As Exception
-						bms2 = Nothing
+						bmsReturn = Nothing
 					End Try
 
 				Else
-					bms2 = CreateBitmapSourceFromBitmap(memoryStream)
+					bmsReturn = CreateBitmapSourceFromBitmap(memoryStream)
 				End If
 				' Only cloned results are frozen. A frozen bitmap can be read from any thread but
 				' no longer written.
-				If DoClone Then FreezeAsync(bms2)
+				If DoClone Then FreezeAsync(bmsReturn)
 			End Using
 			If DoClone Then bmSrc.Dispose()
 		Catch ase As Exception
 		End Try
 
-		BitmapToWpfBitmapSource = bms2
+		BitmapToWpfBitmapSource = bmsReturn
 	End Function
 
 	''' <summary>
