@@ -50,14 +50,14 @@ Module modImaging
 			' Encoder errors are swallowed and reported only as False. Errors opening the stream
 			' are not caught.
 			Try
-				Dim LosslessEncoder As New JpegBitmapEncoder
-				LosslessEncoder.Frames.Add(BitmapFrame.Create(BitmapSource))
+				Dim JpegEncoder As New JpegBitmapEncoder
+				JpegEncoder.Frames.Add(BitmapFrame.Create(BitmapSource))
 
 				' QualityLevel accepts 1 to 100. Out-of-range values throw inside the Try, so the
 				' result is False.
-				LosslessEncoder.QualityLevel = QualityPercent
+				JpegEncoder.QualityLevel = QualityPercent
 
-				LosslessEncoder.Save(fs)
+				JpegEncoder.Save(fs)
 				pSuccess = True
 
 			Catch ex As Exception
